@@ -1,0 +1,44 @@
+using System;
+using System.Drawing;
+using System.Text.Json;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Interop;
+using System.Windows.Media;
+using EventLogViewer.Core.Log;
+using EventLogViewer.Core.Remote;
+using static EventLogViewer.Core.Localization.LocalizationService;
+using WpfButton = System.Windows.Controls.Button;
+using WpfColor = System.Windows.Media.Color;
+using WpfCursors = System.Windows.Input.Cursors;
+using WpfFontFamily = System.Windows.Media.FontFamily;
+
+namespace EventLogViewer.App;
+
+public sealed partial class UiHost : IDisposable
+{
+    private sealed partial record TabRequest(int Id);
+    /// <summary>
+    /// Offset and Limit select a page of rows. WithDescriptions defaults to true, so a request that
+    /// leaves it out gets row descriptions.
+    /// </summary>
+    private sealed record WindowRequest(int Offset, int Limit, bool WithDescriptions = true);
+    private sealed record RowRequest(int Index);
+    private sealed record HistogramRequest(int Buckets);
+    /// <summary>
+    /// From is where the search starts, and Forward sets the direction. IsRegex and MatchCase
+    /// decide how Text is matched.
+    /// </summary>
+    private sealed record FindRequest(string Text, bool IsRegex, bool MatchCase, int From, bool Forward);
+    /// <summary>
+    /// Domain, User and Password come with the machine name when connecting to a remote machine's
+    /// event logs.
+    /// </summary>
+    private sealed record ConnectRequest(string Machine, string Domain, string User, string Password);
+    private sealed record MachineRequest(string Machine);
+    private sealed partial record SettingsRequest(bool? DarkTheme, int? UiScale, bool? ShowEmptyLogs, bool? ShowAnalyticLogs,
+        string[]? Columns, Core.Settings.ColorRule[]? ColorRules, string? TimeZoneId, string? Language,
+        Core.Settings.SqlTarget? Sql = null, string? Startup = null, int? RowHeight = null, string? DefaultRange = null, bool? ShortenNames = null,
+        bool? AlertNotify = null, bool? AlertSound = null, bool? KeepWatching = null, string? ExportFolder = null,
+        Core.Settings.CustomColumnSetting[]? CustomColumns = null);
+}
