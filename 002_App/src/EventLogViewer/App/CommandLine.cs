@@ -334,9 +334,9 @@ public static class CommandLine
             if (filter.HasText)
             {
                 var matching = EventTextScan.Select(source, filter,
-                                                    deepTextSearch: false,
+                                                    applyAllConditions: false,
                                                     progress: null,
-                                                    cancellation: default);
+                                                    cancel: default);
                 export = new FilteredEventSource(
                             source, matching, filter.Text.Text ?? string.Empty);
             }

@@ -68,7 +68,7 @@ public sealed partial class UiHost
                 // Rows fetched without XML are fetched again with it, because custom columns
                 // render from XML fields. Any failure here leaves that row's columns empty instead
                 // of failing the whole page.
-                try { xml = source.GetRow(rows[i].Index, fetchXml: true)?.Xml; }
+                try { xml = source.GetRow(rows[i].Index, withXml: true)?.Xml; }
                 catch { xml = null; }
             }
             // A row without XML keeps an empty dictionary, so the client still gets an object at
@@ -108,7 +108,7 @@ public sealed partial class UiHost
     private Task<IpcEnvelope> GetRow(IpcEnvelope request)
     {
         var body = request.PayloadAs<RowRequest>() ?? new RowRequest(0);
-        var row = ActiveView?.GetRow(body.Index, fetchXml: true);
+        var row = ActiveView?.GetRow(body.Index, withXml: true);
         if (row is null) return Task.FromResult(Ok(request, new { found = false }));
         return Task.FromResult(Ok(request, new
         {

@@ -8,11 +8,8 @@ using EventLogViewer.Core.Presets;
 using EventLogViewer.Core.Reference;
 using EventLogViewer.Core.I18n;
 using EventLogViewer.Core.Export;
-using EventLogViewer.Core.Diagnostics;
-using EventLogViewer.Core.Security;
 using EventLogViewer.Core.Ipc;
 using EventLogViewer.Core.Scheduling;
-using EventLogViewer.Core.Xml;
 using Microsoft.Web.WebView2.Wpf;
 
 namespace EventLogViewer.App;

@@ -318,7 +318,7 @@ namespace EventLogViewer.App
             {
                 // Validation stops at the first invalid rule, and nothing is stored or applied.
                 // _rules keeps its previous value.
-                if (!rule.Validate(ref error))
+                if (!rule.Validate(out error))
                 {
                     return Task.FromResult(Ok(request, new { ok = true, error, ruleId = rule.Id }));
                 }

@@ -8,7 +8,6 @@ using System.Runtime.InteropServices;
 using System.Threading;
 using System.Threading.Tasks;
 using EventLogViewer.Core.EventLog;
-using EventLogViewer.Core.EventLog.Dump;
 using EventLogViewer.Core.Export;
 using EventLogViewer.Core.Filters;
 using EventLogViewer.Core.Ipc;
@@ -17,7 +16,6 @@ using EventLogViewer.Core.Monitoring;
 using EventLogViewer.Core.I18n;
 using EventLogViewer.Core.Settings;
 using EventLogViewer.Core.Tools;
-using EventLogViewer.Ui;
 using Application = System.Windows.Application;
 using HorizontalAlignment = System.Windows.HorizontalAlignment;
 using MessageBox = System.Windows.MessageBox;
@@ -604,5 +602,9 @@ public sealed partial class UiHost : System.IDisposable
         }
     }
 
+    /// <summary>
+    /// Request message sent by the embedded web interface asking which log tree to show; each
+    /// flag is fixed per request.
+    /// </summary>
     private sealed partial record TreeRequest(bool IncludeEmpty, bool IncludeAnalytic, bool Rescan = false);
 }

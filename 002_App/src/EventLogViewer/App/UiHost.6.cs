@@ -2,11 +2,6 @@ using System;
 namespace EventLogViewer.App {
     public sealed partial class UiHost : IDisposable {
         /// <summary>
-        /// Request message sent by the embedded web interface asking which log tree to show; each
-        /// flag is fixed per request.
-        /// </summary>
-        sealed record TreeRequest(bool IncludeEmpty,bool IncludeAnalytic,bool Rescan);
-        /// <summary>
         /// Optional members default to null or false, so messages that omit them still deserialize.
         /// </summary>
         sealed record FilterRequest(int[]Levels,string[]Providers,string EventIds,string Range,string Text,bool TextIsRegex,bool TextMatchCase,int[]? ExcludeLevels=null,string[]? ExcludeProviders=null,long?FromUtc=null,long?ToUtc=null,string[]? Computers=null,string[]? Users=null,bool AuditSuccess=false,bool AuditFailure=false,bool TextExclude=false,long?LastMs=null,DataPair[]?Data=null);
@@ -16,6 +11,5 @@ namespace EventLogViewer.App {
         /// </summary>
         sealed record OpenRequest(string Kind,string Name,string[]Names,string XPath,string Title,FilterRequest Filter,bool NewTab=false,MixedTarget[]? Mixed=null,string? Machine=null);
         sealed record MixedTarget(string Kind,string Name);
-        sealed record TabRequest(int Id);
     }
 }

@@ -5,9 +5,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Interop;
 using System.Windows.Media;
-using EventLogViewer.Core.Log;
-using EventLogViewer.Core.Remote;
-using static EventLogViewer.Core.Localization.LocalizationService;
 using WpfButton = System.Windows.Controls.Button;
 using WpfColor = System.Windows.Media.Color;
 using WpfCursors = System.Windows.Input.Cursors;
@@ -36,9 +33,4 @@ public sealed partial class UiHost : IDisposable
     /// </summary>
     private sealed record ConnectRequest(string Machine, string Domain, string User, string Password);
     private sealed record MachineRequest(string Machine);
-    private sealed partial record SettingsRequest(bool? DarkTheme, int? UiScale, bool? ShowEmptyLogs, bool? ShowAnalyticLogs,
-        string[]? Columns, Core.Settings.ColorRule[]? ColorRules, string? TimeZoneId, string? Language,
-        Core.Settings.SqlTarget? Sql = null, string? Startup = null, int? RowHeight = null, string? DefaultRange = null, bool? ShortenNames = null,
-        bool? AlertNotify = null, bool? AlertSound = null, bool? KeepWatching = null, string? ExportFolder = null,
-        Core.Settings.CustomColumnSetting[]? CustomColumns = null);
 }

@@ -48,8 +48,4 @@ public sealed partial class UiHost : IDisposable
     /// true.
     /// </summary>
     private sealed record SqlRequest(string Server, string Database, string Table, bool WindowsAuth, string User, string Password, bool Truncate);
-    /// <summary>
-    /// Yazdır / Önizle isteği.
-    /// </summary>
-    private sealed record PrintRequest(string[] Columns, string Scope, int[] Indices, bool Preview, string Subtitle);
 }

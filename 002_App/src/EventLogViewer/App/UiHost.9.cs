@@ -5,15 +5,9 @@ using System.Text.Json;
 using System.Windows;
 using Microsoft.Web.WebView2.Core;
 using Microsoft.Web.WebView2.Wpf;
-using EventLogViewer.App.Services;
 using EventLogViewer.Core.Export;
-using EventLogViewer.Core.Queries;
-using EventLogViewer.Core.Models;
 using EventLogViewer.Core.Presets;
 using EventLogViewer.Core.Monitoring;
-using EventLogViewer.Core.Reports;
-using EventLogViewer.Core.Security;
-using EventLogViewer.Core.Xml;
 
 namespace EventLogViewer.App;
 
@@ -58,6 +52,4 @@ public sealed partial class UiHost : IDisposable
 	private sealed record SavePresetRequest(string Name, JsonElement Filter);
 
 	private sealed record PresetNameRequest(string Name);
-
-	private sealed record RulesRequest(MonitorRule[] Rules);
 }

@@ -373,7 +373,7 @@ public sealed partial class UiHost : IDisposable
         // The text is validated as a regular expression only when regex mode is on; plain text is
         // never rejected.
         if (!string.IsNullOrEmpty(body.Text) && body.TextIsRegex &&
-            !TextMatcher.TryValidate(body.Text!, ref error))
+            !TextMatcher.TryValidate(body.Text!, out error))
         {
             badField = "text";
             return false;
