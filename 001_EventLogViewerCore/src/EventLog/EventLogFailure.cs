@@ -5,7 +5,7 @@ using EventLogViewer.Core.I18n;
 
 namespace EventLogViewer.Core.EventLog;
 
-/// <summary>A <see cref="EventCatalog.Open"/> failure carrying its classified cause
+/// <summary>A <see cref="EventSourceFactory.Open"/> failure carrying its classified cause
 /// (<see cref="EventLogFailure.Wrap"/> builds one from whatever the API threw).</summary>
 public sealed class EventLogAccessException : Exception
 {
@@ -29,7 +29,7 @@ public sealed class EventLogAccessException : Exception
 }
 
 /// <summary>
-/// Classifies <see cref="EventCatalog.Open"/> failures into <see cref="EventLogAccessFailure"/>
+/// Classifies <see cref="EventSourceFactory.Open"/> failures into <see cref="EventLogAccessFailure"/>
 /// and turns them into actionable copy. The managed exception type decides first; anything
 /// else falls back to the Win32 error behind it. For files, a failure that is unclassified
 /// or looks like corruption is refined by probing the file's own header.
