@@ -20,7 +20,13 @@ public enum ExportColumn
     Description,
     Explanation,
     EventData,
-    Xml
+    Xml,
+
+    // Second names for the same columns (the command line's vocabulary); equal values, so every
+    // switch over the first names serves them too.
+    TimeCreated = Time,
+    Provider = Source,
+    Message = Description
 }
 
 /// <summary>出力の形。種別はライターから渡すもので、ここに持たない。</summary>
