@@ -331,8 +331,8 @@
     if (!body.name && body.names && body.names.length) body.name = body.names[0];
     const r = await call('ui.openTarget', body);
     if (r && r.failed && r.canFix) checkFilter();
-    if (problem(r)) return null;
-    if (r.trialLimited) say(f('web.trialLimited', { n: r.trialLimit }), 'warn', [[t('web.buy'), buy]]);
+    // A newer open of the same tab answers for it; this one is superseded and has no tabId.
+    if (problem(r) || !r.tabId) return null;
     S.openReq[r.tabId] = Object.assign({}, body, { newTab: true });
     setTabs(r.tabs, r.tabId);
     S.offset = 0; S.sel = -1; S.checked.clear(); S.marks.clear();
@@ -575,10 +575,12 @@
     $('fData').value = (g('data') || []).map(d => field(d, 'name') + '=' + field(d, 'value')).join('\n');
   }
 
-  // Conditions other than text (and sources) go into the query itself, so they need the log
-  // opened again; text alone is applied over the loaded rows.
+  // Conditions other than text go into the query itself (sources too: the host scans after
+  // loading only for wildcards), so they need the log opened again; text alone is applied over
+  // the loaded rows.
   function isStructured(q) {
     return q.levels.length || q.excludeLevels.length || q.eventIds || q.lastMs || q.fromUtc || q.toUtc
+      || q.providers.length || q.excludeProviders.length
       || q.computers.length || q.users.length || q.auditSuccess || q.auditFailure || q.data.length;
   }
 
@@ -1112,9 +1114,10 @@
   async function applyKey() {
     const r = await call('ui.applyKey', { key: $('lkKey').value.trim(), email: $('lkEmail').value.trim() });
     if (!r) return;
-    if (r.failed || r.error || r.ok === false) { $('keyResult').textContent = r.error || t('web.keyRefused'); return; }
-    $('keyResult').textContent = t('web.keyAccepted');
-    if (r.settings) applySettings(r.settings); else renderLicense(r.license);
+    // An accepted key whose settings file could not be written comes back ok with an error.
+    const refused = r.failed || r.ok === false;
+    $('keyResult').textContent = r.error || t(refused ? 'web.keyRefused' : 'web.keyAccepted');
+    if (!refused) applySettings(r.settings);
   }
 
   async function buy() {
