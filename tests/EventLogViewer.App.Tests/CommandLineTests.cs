@@ -250,10 +250,10 @@ public sealed class CommandLineTests : IDisposable
     }
 
     [Theory]
-    [InlineData("Level,EventId,id,Description", "Level,Event ID,Description")]   // only column names count
+    [InlineData("level,id,source,nonsense", "Level,Event ID,Source")]   // the usage's short names; unknown dropped
     [InlineData("TimeCreated,Provider,Message", "Date and time,Source,Description")]
     [InlineData("nothing,known", "Level,Date and time,Event ID,Source,User,Description")]
-    public void ColumnsTakeExportColumnNames(string columns, string header)
+    public void ColumnsTakeColumnAndShortNames(string columns, string header)
     {
         Assert.Equal(0, Cli("/export", "Recent", "--to", Out("cols.csv"), "--columns", columns).Exit);
         Assert.Equal(header, FirstLine(Out("cols.csv")));

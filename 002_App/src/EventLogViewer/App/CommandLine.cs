@@ -679,12 +679,13 @@ public static class CommandLine
         {
             return new ExportOptions().Columns;
         }
-        // Names are matched case-insensitively against the ExportColumn member names only; unknown
-        // names are dropped, and if none remain the default columns are used.
+        // Names are matched case-insensitively against the ExportColumn member names, then the short
+        // names the usage shows (id, source …); unknown names are dropped, and if none remain the
+        // default columns are used.
         var parsed = value.Split(',', StringSplitOptions.RemoveEmptyEntries
                                      | StringSplitOptions.TrimEntries)
                           .Select(name => Enum.TryParse(name, true, out ExportColumn c)
-                              ? (ExportColumn?)c : null)
+                              ? (ExportColumn?)c : MapPresetColumn(name))
                           .Where(c => c is not null)
                           .Select(c => c!.Value)
                           .ToArray();
