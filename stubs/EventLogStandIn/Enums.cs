@@ -28,10 +28,6 @@ public enum EventLogMode
 {
     /// <summary>Oldest events are overwritten.</summary>
     Circular = 0,
-    /// <summary>The log is archived and a new one started.</summary>
-    AutoBackup = 1,
-    /// <summary>Events are kept; new ones are dropped when full.</summary>
-    Retain = 2,
 }
 
 /// <summary>How a remote session logs on.</summary>
@@ -39,10 +35,4 @@ public enum SessionAuthentication
 {
     /// <summary>The default method.</summary>
     Default = 0,
-    /// <summary>Negotiate.</summary>
-    Negotiate = 1,
-    /// <summary>Kerberos.</summary>
-    Kerberos = 2,
-    /// <summary>NTLM.</summary>
-    Ntlm = 3,
 }

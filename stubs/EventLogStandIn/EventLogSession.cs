@@ -21,7 +21,7 @@ public class EventLogSession : IDisposable
         Server = server;
     }
 
-    /// <summary>Opens a session on <paramref name="server"/> with the given credentials; the store has no accounts, so they are kept but not checked.</summary>
+    /// <summary>Opens a session on <paramref name="server"/> with the given credentials; the store has no accounts, so they are not checked.</summary>
     public EventLogSession(string server, string domain, string user, SecureString password, SessionAuthentication logOnType)
     {
         Server = server;

@@ -15,8 +15,6 @@ public abstract class EventRecord : IDisposable
     public abstract int Id { get; }
     /// <summary>Level: 0 LogAlways, 1 Critical, 2 Error, 3 Warning, 4 Information, 5 Verbose.</summary>
     public abstract byte? Level { get; }
-    /// <summary>The level's display name.</summary>
-    public abstract string? LevelDisplayName { get; }
     /// <summary>The task (category) number.</summary>
     public abstract int? Task { get; }
     /// <summary>The task's display name.</summary>
@@ -27,8 +25,6 @@ public abstract class EventRecord : IDisposable
     public abstract string? OpcodeDisplayName { get; }
     /// <summary>The keyword mask.</summary>
     public abstract long? Keywords { get; }
-    /// <summary>Display names of the keywords set.</summary>
-    public abstract IEnumerable<string> KeywordsDisplayNames { get; }
     /// <summary>The record number within its log.</summary>
     public abstract long? RecordId { get; }
     /// <summary>When the event was written (local time).</summary>
@@ -89,18 +85,30 @@ public class EventLogRecord : EventRecord
     /// <summary>The channel or file this record was read from.</summary>
     internal string ContainerLog { get; }
 
+    /// <inheritdoc/>
     public override int Id => (int)(Number(SystemValue("EventID")) ?? 0);
+    /// <inheritdoc/>
     public override byte? Level => (byte?)Number(SystemValue("Level"));
+    /// <inheritdoc/>
     public override int? Task => (int?)Number(SystemValue("Task"));
+    /// <inheritdoc/>
     public override short? Opcode => (short?)Number(SystemValue("Opcode"));
+    /// <inheritdoc/>
     public override long? Keywords => Number(SystemValue("Keywords")) is { } k ? unchecked((long)(ulong)k) : null;
+    /// <inheritdoc/>
     public override long? RecordId => RecordIdOf(Xml);
+    /// <inheritdoc/>
     public override string ProviderName => Child(_system, "Provider")?.Attribute("Name")?.Value ?? string.Empty;
+    /// <inheritdoc/>
     public override string? LogName => SystemValue("Channel");
+    /// <inheritdoc/>
     public override string MachineName => SystemValue("Computer") ?? string.Empty;
+    /// <inheritdoc/>
     public override int? ProcessId => (int?)Number(Child(_system, "Execution")?.Attribute("ProcessID")?.Value);
+    /// <inheritdoc/>
     public override int? ThreadId => (int?)Number(Child(_system, "Execution")?.Attribute("ThreadID")?.Value);
 
+    /// <inheritdoc/>
     public override DateTime? TimeCreated =>
         DateTime.TryParse(Child(_system, "TimeCreated")?.Attribute("SystemTime")?.Value, CultureInfo.InvariantCulture,
             DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal, out var t)
@@ -134,38 +142,11 @@ public class EventLogRecord : EventRecord
         }
     }
 
-    public override string? LevelDisplayName => RenderedValue("Level") ?? Level switch
-    {
-        0 or 4 => "Information",
-        1 => "Critical",
-        2 => "Error",
-        3 => "Warning",
-        5 => "Verbose",
-        _ => null,
-    };
-
+    /// <inheritdoc/>
     public override string? TaskDisplayName => RenderedValue("Task") ?? (Task is 0 or null ? "None" : null);
 
+    /// <inheritdoc/>
     public override string? OpcodeDisplayName => RenderedValue("Opcode") ?? (Opcode is 0 or null ? "Info" : null);
-
-    public override IEnumerable<string> KeywordsDisplayNames
-    {
-        get
-        {
-            var rendered = Child(_rendering, "Keywords");
-            if (rendered is not null)
-            {
-                return rendered.Elements().Select(e => e.Value).ToList();
-            }
-            // The standard keywords every provider shares, named as Windows names them.
-            var names = new List<string>();
-            var k = unchecked((ulong)(Keywords ?? 0));
-            if ((k & 0x0020000000000000) != 0) names.Add("Audit Success");
-            if ((k & 0x0010000000000000) != 0) names.Add("Audit Failure");
-            if ((k & 0x0080000000000000) != 0) names.Add("Classic");
-            return names;
-        }
-    }
 
     /// <summary>EventData's Data values, or the leaf values of UserData, in document order.</summary>
     public override IList<EventProperty> Properties
@@ -180,8 +161,10 @@ public class EventLogRecord : EventRecord
         }
     }
 
+    /// <inheritdoc/>
     public override EventBookmark Bookmark => new(ContainerLog, RecordId ?? _position + 1);
 
+    /// <inheritdoc/>
     public override string? FormatDescription() => Child(_rendering, "Message")?.Value;
 
     /// <summary>The event's XML without its rendering info, on one line, as Windows renders an event.</summary>

@@ -8,14 +8,8 @@ public class EventLogException : Exception
 {
     private readonly int _errorCode;
 
-    /// <summary>Creates the exception without a message.</summary>
-    public EventLogException() { }
-
     /// <summary>Creates the exception with a message.</summary>
     public EventLogException(string message) : base(message) { }
-
-    /// <summary>Creates the exception with a message and its cause.</summary>
-    public EventLogException(string message, Exception innerException) : base(message, innerException) { }
 
     /// <summary>Creates the exception for a Win32 error code, as the service reports it.</summary>
     protected EventLogException(int errorCode)
@@ -57,29 +51,11 @@ public class EventLogException : Exception
 /// <summary>The channel, file or provider named does not exist.</summary>
 public class EventLogNotFoundException : EventLogException
 {
-    /// <summary>Creates the exception without a message.</summary>
-    public EventLogNotFoundException() { }
-
-    /// <summary>Creates the exception with a message.</summary>
-    public EventLogNotFoundException(string message) : base(message) { }
-
-    /// <summary>Creates the exception with a message and its cause.</summary>
-    public EventLogNotFoundException(string message, Exception innerException) : base(message, innerException) { }
-
     internal EventLogNotFoundException(int errorCode) : base(errorCode) { }
 }
 
 /// <summary>The event data read is invalid (a damaged log file).</summary>
 public class EventLogInvalidDataException : EventLogException
 {
-    /// <summary>Creates the exception without a message.</summary>
-    public EventLogInvalidDataException() { }
-
-    /// <summary>Creates the exception with a message.</summary>
-    public EventLogInvalidDataException(string message) : base(message) { }
-
-    /// <summary>Creates the exception with a message and its cause.</summary>
-    public EventLogInvalidDataException(string message, Exception innerException) : base(message, innerException) { }
-
     internal EventLogInvalidDataException(int errorCode) : base(errorCode) { }
 }

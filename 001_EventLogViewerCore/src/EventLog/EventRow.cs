@@ -16,18 +16,22 @@ public sealed class EventRow
     /// <summary>Creation time in UTC; <see cref="DateTime.MinValue"/> when the record has none.</summary>
     public DateTime TimeCreatedUtc { get; set; }
 
+    /// <summary>The event's identifier.</summary>
     public int EventId { get; set; }
 
     /// <summary>1 critical … 5 verbose; 0 for anything else (see <see cref="EventRowFactory.NormalizeLevel"/>).</summary>
     public byte Level { get; set; }
 
+    /// <summary>The provider's name; empty when the record names none.</summary>
     public string Provider { get; set; } = string.Empty;
 
+    /// <summary>The log the event was written to.</summary>
     public string Channel { get; set; } = string.Empty;
 
     /// <summary>The task number; <see cref="TaskCategory"/> is its display name.</summary>
     public int Task { get; set; }
 
+    /// <summary>The task's display name; null when the publisher names none.</summary>
     public string? TaskCategory { get; set; }
 
     /// <summary>The opcode's display name, or its number when the publisher names none.</summary>
@@ -36,15 +40,19 @@ public sealed class EventRow
     /// <summary>Keyword mask as hex text, e.g. <c>0x8020000000000000</c>.</summary>
     public string Keywords { get; set; } = "0x0";
 
+    /// <summary>The computer that logged the event.</summary>
     public string? Computer { get; set; }
 
+    /// <summary>The SID of the user the event was logged for; null for none.</summary>
     public string? UserSid { get; set; }
 
     /// <summary>The account behind <see cref="UserSid"/>; null when it cannot be resolved.</summary>
     public string? UserName { get; set; }
 
+    /// <summary>The process that logged the event.</summary>
     public int? ProcessId { get; set; }
 
+    /// <summary>The thread that logged the event.</summary>
     public int? ThreadId { get; set; }
 
     /// <summary>The event's data values in order, as text.</summary>

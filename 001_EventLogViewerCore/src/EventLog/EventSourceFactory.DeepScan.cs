@@ -10,7 +10,10 @@ public static partial class EventSourceFactory
     /// (a volume that needs elevation as <see cref="EventLogAccessFailure.AccessDenied"/>), and
     /// cancellation as <see cref="OperationCanceledException"/>.
     /// </summary>
+    /// <param name="spec">Its first target names the file or volume; its order is the rows' order.</param>
+    /// <param name="progress">Hears the records found so far.</param>
     /// <param name="descriptions">Descriptions rendered earlier, reused for matching records; may be null.</param>
+    /// <param name="cancel">Stops the scan.</param>
     public static OpenedEventSource DeepScan(EventQuerySpec spec, IProgress<EventIndexProgress>? progress,
                                              DescriptionCache? descriptions, CancellationToken cancel)
     {

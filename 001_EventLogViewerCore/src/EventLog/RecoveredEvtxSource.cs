@@ -2,6 +2,7 @@ using System.Diagnostics;
 using System.Globalization;
 using System.Xml.Linq;
 using EventLogViewer.Core.EventLog.Dump;
+using EventLogViewer.Core.Reference;
 
 namespace EventLogViewer.Core.EventLog;
 
@@ -43,14 +44,19 @@ public sealed class RecoveredEvtxSource : IEventSource
     public static bool IsAvailable(string? path)
         => path is null || File.Exists(path) || path.StartsWith(@"\\.\", StringComparison.Ordinal) || path.StartsWith("/dev/", StringComparison.Ordinal);
 
+    /// <inheritdoc/>
     public EventQuerySpec Spec { get; }
 
+    /// <inheritdoc/>
     public bool IsRecovered => true;
 
+    /// <inheritdoc/>
     public int Count => _rows.Count;
 
+    /// <inheritdoc/>
     public bool IndexComplete => _indexed;
 
+    /// <inheritdoc/>
     public IReadOnlyList<EventSpineEntry> Spine => _spine;
 
     /// <summary>True when the file header's checksum fails or any chunk was bad.</summary>
@@ -71,8 +77,10 @@ public sealed class RecoveredEvtxSource : IEventSource
     /// <summary>Bytes read from the file or volume.</summary>
     public long BytesScanned { get; private set; }
 
+    /// <inheritdoc/>
     public string ResolveProvider(ushort index) => _providers.Get(index);
 
+    /// <inheritdoc/>
     public string ResolveChannel(ushort index) => _channels.Get(index);
 
     /// <summary>
@@ -186,10 +194,7 @@ public sealed class RecoveredEvtxSource : IEventSource
 
     /// <summary>Keywords in the form the other sources give them (<c>0x</c> and upper-case hex).</summary>
     private static string Keywords(string value)
-        => value.StartsWith("0x", StringComparison.OrdinalIgnoreCase)
-           && ulong.TryParse(value.AsSpan(2), NumberStyles.HexNumber, CultureInfo.InvariantCulture, out var mask)
-            ? "0x" + mask.ToString("X", CultureInfo.InvariantCulture)
-            : "0x0";
+        => "0x" + ((ulong)(EventReference.ParseNumber(value) ?? 0)).ToString("X", CultureInfo.InvariantCulture);
 
     /// <summary>Reports completion at once when scanned already; otherwise scans on the thread pool.</summary>
     public Task IndexAsync(IProgress<EventIndexProgress>? progress, CancellationToken cancel)
@@ -226,6 +231,7 @@ public sealed class RecoveredEvtxSource : IEventSource
         };
     }
 
+    /// <inheritdoc/>
     public EventRow? GetRow(int index, bool withXml, CancellationToken cancel = default)
     {
         var rows = _rows;

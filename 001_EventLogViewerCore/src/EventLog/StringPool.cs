@@ -8,7 +8,7 @@ namespace EventLogViewer.Core.EventLog;
 public sealed class StringPool
 {
     /// <summary>The id every name past the pool's capacity shares; it resolves to an empty name.</summary>
-    public const ushort Overflow = 0x7FFF;
+    private const ushort Overflow = 0x7FFF;
 
     private readonly Dictionary<string, ushort> _ids = new(StringComparer.Ordinal);
     private readonly List<string> _names = [];

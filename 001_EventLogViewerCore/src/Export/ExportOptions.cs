@@ -24,8 +24,11 @@ public enum ExportColumn
 
     // Second names for the same columns (the command line's vocabulary); equal values, so every
     // switch over the first names serves them too.
+    /// <summary>The command line's name for <see cref="Time"/>.</summary>
     TimeCreated = Time,
+    /// <summary>The command line's name for <see cref="Source"/>.</summary>
     Provider = Source,
+    /// <summary>The command line's name for <see cref="Description"/>.</summary>
     Message = Description
 }
 

@@ -6,14 +6,20 @@ namespace EventLogViewer.Core.Export;
 /// <summary>The formats an export can be written in.</summary>
 public enum ExportFormat
 {
+    /// <summary>Comma-separated values.</summary>
     Csv,
+    /// <summary>Tab-separated text.</summary>
     Text,
+    /// <summary>An Excel workbook.</summary>
     Xlsx,
 
     /// <summary>The command line's name for <see cref="Xlsx"/>.</summary>
     Excel = Xlsx,
+    /// <summary>A web page.</summary>
     Html,
+    /// <summary>A PDF document.</summary>
     Pdf,
+    /// <summary>A SQL Server table.</summary>
     Sql,
 
     /// <summary>The command line's and the page's name for <see cref="Sql"/>.</summary>

@@ -16,10 +16,10 @@ namespace EventLogViewer.Core.Export;
 public sealed class XlsxExportWriter : IExportWriter
 {
     /// <summary>Rows a sheet can hold, the header included.</summary>
-    public const int MaxSheetRows = 1_048_576;
+    private const int MaxSheetRows = 1_048_576;
 
     /// <summary>Characters a cell can hold.</summary>
-    public const int MaxCellLength = 32_767;
+    private const int MaxCellLength = 32_767;
 
     private const string MainNamespace = "http://schemas.openxmlformats.org/spreadsheetml/2006/main";
     private const string RelationshipNamespace = "http://schemas.openxmlformats.org/officeDocument/2006/relationships";
@@ -29,12 +29,14 @@ public sealed class XlsxExportWriter : IExportWriter
     private StreamWriter? _sheet;
     private int _rows;
 
+    /// <summary>A workbook written to <paramref name="stream"/>, which it closes when done.</summary>
     public XlsxExportWriter(Stream stream)
     {
         // Create mode writes entries one after another, so a non-seekable stream works too.
         _archive = new ZipArchive(stream, ZipArchiveMode.Create, leaveOpen: false);
     }
 
+    /// <inheritdoc/>
     public void Begin(ExportOptions options)
     {
         WritePart("[Content_Types].xml",
@@ -81,6 +83,7 @@ public sealed class XlsxExportWriter : IExportWriter
         _rows = 1;
     }
 
+    /// <inheritdoc/>
     public void Row(EventRow row, ExportOptions options, EventReference? reference)
     {
         // Rows past the sheet's limit cannot be stored; they are dropped rather than failing the
@@ -110,6 +113,7 @@ public sealed class XlsxExportWriter : IExportWriter
         _sheet.Write("</row>");
     }
 
+    /// <inheritdoc/>
     public void End()
     {
         if (_sheet is null)
@@ -122,6 +126,7 @@ public sealed class XlsxExportWriter : IExportWriter
         _archive.Dispose();
     }
 
+    /// <inheritdoc/>
     public void Dispose()
     {
         // Without End the sheet is left unfinished; the caller deletes such a file.

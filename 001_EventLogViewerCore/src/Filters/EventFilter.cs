@@ -3,6 +3,7 @@ using System.Text;
 using System.Text.RegularExpressions;
 using EventLogViewer.Core.EventLog;
 using EventLogViewer.Core.Presets;
+using EventLogViewer.Core.Reference;
 
 namespace EventLogViewer.Core.Filters;
 
@@ -20,10 +21,10 @@ namespace EventLogViewer.Core.Filters;
 public sealed class EventFilter
 {
     /// <summary>The Audit Success keyword bit (0x0020000000000000).</summary>
-    public const ulong AuditSuccessKeyword = 0x0020_0000_0000_0000UL;
+    private const ulong AuditSuccessKeyword = 0x0020_0000_0000_0000UL;
 
     /// <summary>The Audit Failure keyword bit (0x0010000000000000).</summary>
-    public const ulong AuditFailureKeyword = 0x0010_0000_0000_0000UL;
+    private const ulong AuditFailureKeyword = 0x0010_0000_0000_0000UL;
 
     /// <summary>The empty filter: every row passes and the XPath is "*".</summary>
     public static EventFilter None { get; } = new();
@@ -155,7 +156,7 @@ public sealed class EventFilter
         {
             return false;
         }
-        if (state.KeywordMask != 0 && (ParseKeywords(row.Keywords) & state.KeywordMask) == 0)
+        if (state.KeywordMask != 0 && ((ulong)(EventReference.ParseNumber(row.Keywords) ?? 0) & state.KeywordMask) == 0)
         {
             return false;
         }
@@ -274,21 +275,6 @@ public sealed class EventFilter
 
     private static ulong KeywordMaskOf(EventFilter filter) =>
         (filter.AuditSuccess ? AuditSuccessKeyword : 0) | (filter.AuditFailure ? AuditFailureKeyword : 0);
-
-    /// <summary>Rows carry their keywords as hex text ("0x8020000000000000").</summary>
-    private static ulong ParseKeywords(string? keywords)
-    {
-        if (string.IsNullOrEmpty(keywords))
-        {
-            return 0;
-        }
-        ReadOnlySpan<char> text = keywords.AsSpan().Trim();
-        if (text.StartsWith("0x", StringComparison.OrdinalIgnoreCase))
-        {
-            return ulong.TryParse(text[2..], NumberStyles.HexNumber, CultureInfo.InvariantCulture, out ulong hex) ? hex : 0;
-        }
-        return ulong.TryParse(text, NumberStyles.Integer, CultureInfo.InvariantCulture, out ulong value) ? value : 0;
-    }
 
     private static bool AnyMatches(Regex[] patterns, string? value)
     {

@@ -40,6 +40,7 @@ public sealed class IpcEnvelope
         Converters = { new JsonStringEnumConverter<IpcKind>() },
     };
 
+    /// <summary>Whether the frame is a request, a response or an event.</summary>
     [JsonPropertyName("kind")]
     public IpcKind Kind { get; init; }
 
@@ -58,10 +59,12 @@ public sealed class IpcEnvelope
     [JsonIgnore(Condition = JsonIgnoreCondition.WhenWritingNull)]
     public bool? Ok { get; init; }
 
+    /// <summary>For a failed response: the message shown to the reader.</summary>
     [JsonPropertyName("error")]
     [JsonIgnore(Condition = JsonIgnoreCondition.WhenWritingNull)]
     public string? Error { get; init; }
 
+    /// <summary>The request's arguments, the response's result or the event's data; null when there are none.</summary>
     [JsonPropertyName("payload")]
     [JsonIgnore(Condition = JsonIgnoreCondition.WhenWritingNull)]
     public JsonElement? Payload { get; init; }

@@ -22,21 +22,22 @@ public enum LicenseState
 public readonly record struct LicenseInfo
 {
     /// <summary>True only when a stored key verifies; the trial unlocks nothing.</summary>
-    public bool IsLicensed { get; init; }
+    public bool IsLicensed => State == LicenseState.Licensed;
 
+    /// <summary>Licensed, in the trial, or with the trial over.</summary>
     public LicenseState State { get; init; }
 
     /// <summary>Trial days remaining; 0 when licensed or expired.</summary>
     public int DaysLeft { get; init; }
 
     /// <summary>The length of the trial in days.</summary>
-    public int DaysTotal { get; init; }
+    public int DaysTotal => LicenseModule.TrialDays;
 
     /// <summary>The trial is over and no key is stored.</summary>
-    public bool IsBlocked { get; init; }
+    public bool IsBlocked => State == LicenseState.Expired;
 
     /// <summary>The page should remind the reader to buy.</summary>
-    public bool ShowNag { get; init; }
+    public bool ShowNag => State != LicenseState.Licensed;
 
     /// <summary>The e-mail the key was issued to; null while unlicensed.</summary>
     public string? Email { get; init; }
@@ -50,7 +51,7 @@ public readonly record struct LicenseInfo
 public sealed class LicenseModule
 {
     /// <summary>The text every key begins with.</summary>
-    public const string KeyPrefix = "ELV3-";
+    private const string KeyPrefix = "ELV3-";
 
     /// <summary>The trial length in days, counted from the first launch.</summary>
     public const int TrialDays = 30;
@@ -72,9 +73,7 @@ public sealed class LicenseModule
         {
             return new LicenseInfo
             {
-                IsLicensed = true,
                 State = LicenseState.Licensed,
-                DaysTotal = TrialDays,
                 Email = settings.LicenseEmail!.Trim(),
             };
         }
@@ -89,9 +88,6 @@ public sealed class LicenseModule
         {
             State = daysLeft > 0 ? LicenseState.Trial : LicenseState.Expired,
             DaysLeft = daysLeft,
-            DaysTotal = TrialDays,
-            IsBlocked = daysLeft == 0,
-            ShowNag = true,
         };
     }
 

@@ -1,5 +1,5 @@
-using System.Text.Encodings.Web;
 using System.Text.Json;
+using EventLogViewer.Core.Presets;
 
 namespace EventLogViewer.Core.Monitoring;
 
@@ -9,13 +9,7 @@ namespace EventLogViewer.Core.Monitoring;
 /// </summary>
 public static class MonitorRuleStore
 {
-    public const string FileName = "monitor-rules.json";
-
-    public static string DirectoryPath => Path.Combine(
-        Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData),
-        "PelroDex", "EventLogViewer");
-
-    public static string DefaultPath => Path.Combine(DirectoryPath, FileName);
+    private static string DefaultPath => Path.Combine(SavedAnswerStore.DirectoryPath, "monitor-rules.json");
 
     /// <summary>The stored rules; an empty list when there is no file or it cannot be read.</summary>
     public static List<MonitorRule> Load(string? path = null)
@@ -27,7 +21,7 @@ public static class MonitorRuleStore
         }
         try
         {
-            var rules = JsonSerializer.Deserialize<List<MonitorRule?>>(File.ReadAllText(file), Options);
+            var rules = JsonSerializer.Deserialize<List<MonitorRule?>>(File.ReadAllText(file), SavedAnswerStore.Options);
             var cleaned = (rules ?? new List<MonitorRule?>()).OfType<MonitorRule>().ToList();
             foreach (MonitorRule rule in cleaned)
             {
@@ -50,7 +44,7 @@ public static class MonitorRuleStore
         var list = rules.Where(r => r is not null).ToList();
         EnsureIds(list);
         string temp = file + ".tmp";
-        File.WriteAllText(temp, JsonSerializer.Serialize(list, Options));
+        File.WriteAllText(temp, JsonSerializer.Serialize(list, SavedAnswerStore.Options));
         File.Move(temp, file, overwrite: true);
         return file;
     }
@@ -84,12 +78,4 @@ public static class MonitorRuleStore
         rule.EventIds ??= string.Empty;
         rule.Text ??= string.Empty;
     }
-
-    private static readonly JsonSerializerOptions Options = new()
-    {
-        PropertyNamingPolicy        = JsonNamingPolicy.CamelCase,
-        PropertyNameCaseInsensitive = true,
-        WriteIndented               = true,
-        Encoder                     = JavaScriptEncoder.UnsafeRelaxedJsonEscaping,
-    };
 }

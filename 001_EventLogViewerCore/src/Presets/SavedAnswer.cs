@@ -308,7 +308,8 @@ public static class SavedAnswerStore
     private static readonly JsonElement NullElement =
         JsonDocument.Parse("null").RootElement.Clone();
 
-    private static readonly JsonSerializerOptions Options = new()
+    // Shared by the other per-user stores (settings, monitor rules, workspaces), which write the same JSON.
+    internal static readonly JsonSerializerOptions Options = new()
     {
         PropertyNamingPolicy = JsonNamingPolicy.CamelCase,
         PropertyNameCaseInsensitive = true,

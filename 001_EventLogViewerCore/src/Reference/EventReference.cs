@@ -376,7 +376,7 @@ public sealed class EventReference
     /// Parses the loosely formatted numbers event logs emit: decimal, "0x" hex, and the signed
     /// decimal renderings status codes often appear as.
     /// </summary>
-    private static long? ParseNumber(string? raw)
+    internal static long? ParseNumber(string? raw)
     {
         if (string.IsNullOrWhiteSpace(raw))
         {

@@ -13,6 +13,7 @@ public sealed class ReferenceEvent
     [JsonPropertyName("provider")]
     public string? Provider { get; set; }
 
+    /// <summary>The event id.</summary>
     [JsonPropertyName("eventId")]
     public int EventId { get; set; }
 
@@ -40,6 +41,7 @@ public sealed class ReferenceEvent
     [JsonPropertyName("seeAlso")]
     public int[] SeeAlso { get; set; } = Array.Empty<int>();
 
+    /// <summary>Keywords the entry can be found by.</summary>
     [JsonPropertyName("tags")]
     public string[] Tags { get; set; } = Array.Empty<string>();
 }
@@ -55,6 +57,7 @@ public sealed class ReferenceParam
     [JsonPropertyName("name")]
     public string Name { get; set; } = string.Empty;
 
+    /// <summary>What the value is.</summary>
     [JsonPropertyName("meaning")]
     public string? Meaning { get; set; }
 
@@ -66,9 +69,11 @@ public sealed class ReferenceParam
 /// <summary>A decoded constant (a logon type, a status code): its name and a short explanation.</summary>
 public sealed class ReferenceLookupEntry
 {
+    /// <summary>The constant's name.</summary>
     [JsonPropertyName("name")]
     public string? Name { get; set; }
 
+    /// <summary>What the constant means, in a sentence.</summary>
     [JsonPropertyName("short")]
     public string? Short { get; set; }
 }

@@ -6,8 +6,11 @@ namespace EventLogViewer.Core.Scheduling;
 /// <summary>How often a scheduled export runs.</summary>
 public enum ScheduleKind
 {
+    /// <summary>Every day at the start time.</summary>
     Daily,
+    /// <summary>Once a week, on the weekday at the start time.</summary>
     Weekly,
+    /// <summary>Whenever a user logs on.</summary>
     OnLogon
 }
 
@@ -51,6 +54,7 @@ public sealed class ScheduledTaskRequest
     /// <summary>The command line the task runs (<c>/TR</c>).</summary>
     public string Command { get; init; } = string.Empty;
 
+    /// <summary>How often the task runs.</summary>
     public ScheduleKind Kind { get; init; }
 
     /// <summary>The start time for daily and weekly tasks.</summary>
@@ -67,7 +71,7 @@ public sealed class ScheduledTaskRequest
 public static class ScheduledTaskCommand
 {
     /// <summary>The longest <c>/TR</c> the Task Scheduler keeps whole.</summary>
-    public const int MaxTaskRunLength = 261;
+    private const int MaxTaskRunLength = 261;
 
     /// <summary>The name used when the reader gave none.</summary>
     public const string DefaultTaskName = "Event Log Viewer export";

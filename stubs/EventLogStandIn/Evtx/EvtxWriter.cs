@@ -390,10 +390,7 @@ internal static class EvtxWriter
             {
                 BinaryPrimitives.WriteUInt32LittleEndian(d[(384 + i * 4)..], _templateBuckets[i]);
             }
-            var covered = new byte[120 + 384];
-            d[..120].CopyTo(covered);
-            d[128..512].CopyTo(covered.AsSpan(120));
-            BinaryPrimitives.WriteUInt32LittleEndian(d[124..], Crc32(covered));
+            BinaryPrimitives.WriteUInt32LittleEndian(d[124..], HeaderCrc(d));
             return _data;
         }
 
@@ -507,6 +504,15 @@ internal static class EvtxWriter
         }
         return c;
     }).ToArray();
+
+    /// <summary>A chunk header's checksum, which covers bytes 0-119 and 128-511.</summary>
+    internal static uint HeaderCrc(ReadOnlySpan<byte> chunk)
+    {
+        var covered = new byte[120 + 384];
+        chunk[..120].CopyTo(covered);
+        chunk[128..512].CopyTo(covered.AsSpan(120));
+        return Crc32(covered);
+    }
 
     /// <summary>CRC-32 as in RFC 1952.</summary>
     internal static uint Crc32(ReadOnlySpan<byte> data)

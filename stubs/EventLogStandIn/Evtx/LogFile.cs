@@ -87,11 +87,8 @@ internal static partial class LogFile
                 return chunk.AsSpan(0, 512).ContainsAnyExcept((byte)0) ? records : null;
             }
             var free = BinaryPrimitives.ReadInt32LittleEndian(chunk.AsSpan(48));
-            var header = new byte[504];
-            chunk.AsSpan(0, 120).CopyTo(header);
-            chunk.AsSpan(128, 384).CopyTo(header.AsSpan(120));
             if (free < 512 || free > chunk.Length
-                || BinaryPrimitives.ReadUInt32LittleEndian(chunk.AsSpan(124)) != Evtx.EvtxWriter.Crc32(header)
+                || BinaryPrimitives.ReadUInt32LittleEndian(chunk.AsSpan(124)) != Evtx.EvtxWriter.HeaderCrc(chunk)
                 || BinaryPrimitives.ReadUInt32LittleEndian(chunk.AsSpan(52)) != Evtx.EvtxWriter.Crc32(chunk.AsSpan(512, free - 512)))
             {
                 return records;
