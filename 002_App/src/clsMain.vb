@@ -7,8 +7,10 @@ Public Class clsMain
         frmSplashWindow.ConfigSplash("Timecardログ取得", "構築中 ", 250)
         clsSplash.ShowSplash(frm)
         Try
-            ' Any exception escaping the main form is shown in a message box.
-            frm.ShowDialog()
+            ' Any exception escaping the main form is shown in a message box. Application.Run rather
+            ' than ShowDialog: Mono's modal loop disables the forms of every thread, so the splash
+            ' ignored its Close button and refused to close.
+            Application.Run(frm)
         Catch ex As Exception
             MessageBox.Show(ex.ToString, "エラー", MessageBoxButtons.OK)
         End Try

@@ -48,18 +48,24 @@ Public Class frmEventLogView_DataGrid
     Private Sub InitEventLogView()
         Call ELV.EventLogRead()
 
-        With Me
-            ' Bind before FitSizeDataGrid. The column styles it looks up by name are created when
-            ' a style is added to a grid already bound to a table of that name.
-            .dgrid.DataSource = ELV.FilteredDataView
+        ' Under Mono the splash thread's message loop reads the X events of every window while it
+        ' holds the X11 driver's XlibLock. Binding and filtering scroll the grid, and each scroll
+        ' waits for its NoExpose event; if the splash loop takes that event first, the wait never
+        ' ends. Holding the same lock keeps the splash loop out until the grid is loaded.
+        SyncLock If(GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")?.GetField("XlibLock", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)?.GetValue(Nothing), Me)
+            With Me
+                ' Bind before FitSizeDataGrid. The column styles it looks up by name are created when
+                ' a style is added to a grid already bound to a table of that name.
+                .dgrid.DataSource = ELV.FilteredDataView
 
-            ' Checking rbtnBoth raises its CheckedChanged, which applies the first row filter.
-            .rbtnBoth.Checked = True
+                ' Checking rbtnBoth raises its CheckedChanged, which applies the first row filter.
+                .rbtnBoth.Checked = True
 
-            FitSizeDataGrid(dgrid)
+                FitSizeDataGrid(dgrid)
 
-            .Activate()
-        End With
+                .Activate()
+            End With
+        End SyncLock
 
     End Sub
 
@@ -152,7 +158,9 @@ Public Class frmEventLogView_DataGrid
     End Sub
 
     Private Sub cmdCurrentMM_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCurrentMM.Click
-        Me.dtpYYYY.Value = Now
+        ' Set through dtpMM like 前月 and 次月. Set on dtpYYYY, the filter was refreshed before the
+        ' binding had moved dtpMM, so it took the old month.
+        Me.dtpMM.Value = Now
     End Sub
 
     Private Sub cmdNextMM_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdNextMM.Click

@@ -1,0 +1,95 @@
+Public Class EventLogViewTests
+
+    Private Shared Function Formats(ByVal fixTime As String, ByVal splitter As String) As clsEventLogView.stCopyFormats
+        Dim f As New clsEventLogView.stCopyFormats
+        f.StartFixTime = fixTime
+        f.HHmm_Splitter = splitter
+        Return f
+    End Function
+
+    ' V2: the displayed month's start and end rows, with 丸め時 rounded.
+    <Fact>
+    Public Sub MonthShowsItsStartAndEndRowsRounded()
+        Dim elv As clsEventLogView = TestLog.Read()
+        Assert.Equal(9, elv.OriginalTable.Rows.Count)
+
+        elv.SetFilterParams(2026, 11, "6005,6006", 15)
+
+        Assert.Equal("6005,6006,6005,6006,6006,6005", TestLog.Ids(elv))
+        Assert.Equal("09:00", TestLog.Rounded(elv, "2026/11/02 08:53:10"))
+    End Sub
+
+    ' V5: other start and end IDs; V4 passes one ID alone.
+    <Theory>
+    <InlineData("7036", "7036")>
+    <InlineData("6005", "6005,6005,6005")>
+    <InlineData("6006", "6006,6006,6006")>
+    Public Sub IdFilterKeepsOnlyTheGivenIds(ByVal ids As String, ByVal expected As String)
+        Dim elv As clsEventLogView = TestLog.Read()
+        elv.SetFilterParams(2026, 11, ids, 15)
+        Assert.Equal(expected, TestLog.Ids(elv))
+    End Sub
+
+    ' V3: the month filter keeps the entries of that year and month only.
+    <Theory>
+    <InlineData(2026, 10, 1)>
+    <InlineData(2026, 11, 6)>
+    <InlineData(2026, 12, 1)>
+    <InlineData(2025, 11, 0)>
+    Public Sub MonthFilterKeepsOnlyThatMonth(ByVal yyyy As Integer, ByVal mm As Integer, ByVal count As Integer)
+        Dim elv As clsEventLogView = TestLog.Read()
+        elv.SetFilterParams(yyyy, mm, "6005,6006", 15)
+        Assert.Equal(count, elv.FilteredDataView.Count)
+    End Sub
+
+    ' V6: rounding on (15, 30) and off (1), half up, and 60 minutes carried into the hour.
+    <Theory>
+    <InlineData(15, "2026/11/02 08:53:10", "09:00")>
+    <InlineData(15, "2026/11/05 08:07:00", "08:00")>
+    <InlineData(15, "2026/11/04 18:08:00", "18:15")>
+    <InlineData(15, "2026/11/02 12:52:00", "12:45")>
+    <InlineData(30, "2026/11/02 17:38:00", "17:30")>
+    <InlineData(30, "2026/11/02 12:52:00", "13:00")>
+    <InlineData(1, "2026/11/02 08:53:10", "08:53")>
+    Public Sub RoundingStepIsAppliedToEveryRow(ByVal stepMinutes As Integer, ByVal generated As String, ByVal expected As String)
+        Dim elv As clsEventLogView = TestLog.Read()
+        elv.SetFilterParams(2026, 11, "6005,6006", 15)
+        ' A later filter with another step rounds again.
+        elv.SetFilterParams(2026, 11, "6005,6006", stepMinutes)
+        Assert.Equal(expected, TestLog.Rounded(elv, generated))
+    End Sub
+
+    ' V7: one line per day of the month, the earliest start and the latest end, any separator.
+    <Theory>
+    <InlineData(":", "2026/11/2" & vbTab & "09:00" & vbTab & "17:45")>
+    <InlineData(".", "2026/11/2" & vbTab & "09.00" & vbTab & "17.45")>
+    <InlineData(vbTab, "2026/11/2" & vbTab & "09" & vbTab & "00" & vbTab & "17" & vbTab & "45")>
+    Public Sub CopyGivesEachDayItsEarliestStartAndLatestEnd(ByVal splitter As String, ByVal day2 As String)
+        Dim elv As clsEventLogView = TestLog.Read()
+        elv.SetFilterParams(2026, 11, "6005,6006", 15)
+
+        Dim lines As String() = elv.CopyMonthDataText(2026, 11, Formats("", splitter)).Split({vbCrLf}, StringSplitOptions.None)
+
+        ' 30 days and the empty string after the last CRLF.
+        Assert.Equal(31, lines.Length)
+        Assert.Equal("2026/11/1" & vbTab & vbTab, lines(0))
+        Assert.Equal(day2, lines(1))
+        Assert.Equal("2026/11/4" & vbTab & vbTab & "18" & splitter & "15", lines(3))
+        Assert.Equal("2026/11/5" & vbTab & "08" & splitter & "00" & vbTab, lines(4))
+    End Sub
+
+    ' V7 with 開始時刻を揃える: the fixed time replaces the start only on days that have one.
+    <Fact>
+    Public Sub FixedStartTimeOnlyOnDaysWithAStart()
+        Dim elv As clsEventLogView = TestLog.Read()
+        elv.SetFilterParams(2026, 11, "6005,6006", 15)
+
+        Dim lines As String() = elv.CopyMonthDataText(2026, 11, Formats("09:30", ":")).Split({vbCrLf}, StringSplitOptions.None)
+
+        Assert.Equal("2026/11/2" & vbTab & "09:30" & vbTab & "17:45", lines(1))
+        Assert.Equal("2026/11/3" & vbTab & vbTab, lines(2))
+        Assert.Equal("2026/11/4" & vbTab & vbTab & "18:15", lines(3))
+        Assert.Equal("2026/11/5" & vbTab & "09:30" & vbTab, lines(4))
+    End Sub
+
+End Class
