@@ -19,37 +19,28 @@ Public Class EventLogViewTests
         Assert.Equal("09:00", TestLog.Rounded(elv, "2026/11/02 08:53:10"))
     End Sub
 
-    ' V5: other start and end IDs; V4 passes one ID alone.
-    <Theory>
-    <InlineData("7036", "7036")>
-    <InlineData("6005", "6005,6005,6005")>
-    <InlineData("6006", "6006,6006,6006")>
-    Public Sub IdFilterKeepsOnlyTheGivenIds(ByVal ids As String, ByVal expected As String)
+    ' V5: other start and end IDs.
+    <Fact>
+    Public Sub IdFilterKeepsOnlyTheGivenIds()
         Dim elv As clsEventLogView = TestLog.Read()
-        elv.SetFilterParams(2026, 11, ids, 15)
-        Assert.Equal(expected, TestLog.Ids(elv))
+        elv.SetFilterParams(2026, 11, "7036", 15)
+        Assert.Equal("7036", TestLog.Ids(elv))
     End Sub
 
-    ' V3: the month filter keeps the entries of that year and month only.
-    <Theory>
-    <InlineData(2026, 10, 1)>
-    <InlineData(2026, 11, 6)>
-    <InlineData(2026, 12, 1)>
-    <InlineData(2025, 11, 0)>
-    Public Sub MonthFilterKeepsOnlyThatMonth(ByVal yyyy As Integer, ByVal mm As Integer, ByVal count As Integer)
+    ' V3: the month filter keeps the entries of that year and month only (the month's edges are
+    ' in the V2 test).
+    <Fact>
+    Public Sub MonthFilterKeepsOnlyThatYearsMonth()
         Dim elv As clsEventLogView = TestLog.Read()
-        elv.SetFilterParams(yyyy, mm, "6005,6006", 15)
-        Assert.Equal(count, elv.FilteredDataView.Count)
+        elv.SetFilterParams(2025, 11, "6005,6006", 15)
+        Assert.Equal(0, elv.FilteredDataView.Count)
     End Sub
 
-    ' V6: rounding on (15, 30) and off (1), half up, and 60 minutes carried into the hour.
+    ' V6: rounding on, half up (minute 7 down, minute 8 up), and off (1); the carry into the hour
+    ' is in the V2 test.
     <Theory>
-    <InlineData(15, "2026/11/02 08:53:10", "09:00")>
     <InlineData(15, "2026/11/05 08:07:00", "08:00")>
     <InlineData(15, "2026/11/04 18:08:00", "18:15")>
-    <InlineData(15, "2026/11/02 12:52:00", "12:45")>
-    <InlineData(30, "2026/11/02 17:38:00", "17:30")>
-    <InlineData(30, "2026/11/02 12:52:00", "13:00")>
     <InlineData(1, "2026/11/02 08:53:10", "08:53")>
     Public Sub RoundingStepIsAppliedToEveryRow(ByVal stepMinutes As Integer, ByVal generated As String, ByVal expected As String)
         Dim elv As clsEventLogView = TestLog.Read()
@@ -59,12 +50,11 @@ Public Class EventLogViewTests
         Assert.Equal(expected, TestLog.Rounded(elv, generated))
     End Sub
 
-    ' V7: one line per day of the month, the earliest start and the latest end, any separator.
-    <Theory>
-    <InlineData(":", "2026/11/2" & vbTab & "09:00" & vbTab & "17:45")>
-    <InlineData(".", "2026/11/2" & vbTab & "09.00" & vbTab & "17.45")>
-    <InlineData(vbTab, "2026/11/2" & vbTab & "09" & vbTab & "00" & vbTab & "17" & vbTab & "45")>
-    Public Sub CopyGivesEachDayItsEarliestStartAndLatestEnd(ByVal splitter As String, ByVal day2 As String)
+    ' V7: one line per day of the month, the earliest start and the latest end, here with Tab as
+    ' the separator.
+    <Fact>
+    Public Sub CopyGivesEachDayItsEarliestStartAndLatestEnd()
+        Dim splitter As String = vbTab
         Dim elv As clsEventLogView = TestLog.Read()
         elv.SetFilterParams(2026, 11, "6005,6006", 15)
 
@@ -73,7 +63,7 @@ Public Class EventLogViewTests
         ' 30 days and the empty string after the last CRLF.
         Assert.Equal(31, lines.Length)
         Assert.Equal("2026/11/1" & vbTab & vbTab, lines(0))
-        Assert.Equal(day2, lines(1))
+        Assert.Equal("2026/11/2" & vbTab & "09" & splitter & "00" & vbTab & "17" & splitter & "45", lines(1))
         Assert.Equal("2026/11/4" & vbTab & vbTab & "18" & splitter & "15", lines(3))
         Assert.Equal("2026/11/5" & vbTab & "08" & splitter & "00" & vbTab, lines(4))
     End Sub

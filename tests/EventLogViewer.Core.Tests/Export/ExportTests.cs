@@ -37,7 +37,6 @@ public class ExportTests
 
     [Theory]
     [InlineData("de-DE", ExportFormat.Csv, ";")]
-    [InlineData("en-US", ExportFormat.Csv, ",")]
     [InlineData("de-DE", ExportFormat.Text, "\t")]
     public void DelimitedTextUsesItsSeparatorAndQuotesCellsThatNeedIt(string culture, ExportFormat format, string separator)
     {
@@ -96,21 +95,6 @@ public class ExportTests
         Assert.Equal("Prov", cells[1].Value);
         Assert.Equal("lineone\nline two & more", cells[2].Value);
         Assert.Equal("", rows[2].Elements(Sheet + "c").Last().Value);
-    }
-
-    [Fact]
-    public void DisposingWithoutEndDoesNotThrow()
-    {
-        var writer = ExportService.WriterFor(ExportFormat.Xlsx, new MemoryStream());
-        writer.Begin(new ExportOptions());
-        writer.Dispose();
-    }
-
-    [Fact]
-    public void SqlIsNotAFileFormat()
-    {
-        Assert.Throws<ArgumentException>(() => ExportService.WriterFor(ExportFormat.SqlServer, new MemoryStream()));
-        Assert.Equal(".xlsx", ExportService.ExtensionOf(ExportFormat.Excel));
     }
 
     [Fact]

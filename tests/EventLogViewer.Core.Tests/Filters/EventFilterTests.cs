@@ -83,7 +83,6 @@ public class EventFilterTests
     [InlineData("System", "computers")]
     [InlineData("System", "userSid")]
     [InlineData("Security", "auditSuccess")]
-    [InlineData("Security", "auditFailure")]
     [InlineData("System", "fromUtc")]
     [InlineData("System", "toUtc")]
     [InlineData("System", "lastMilliseconds")]

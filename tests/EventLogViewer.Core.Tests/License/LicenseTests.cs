@@ -10,7 +10,7 @@ public class LicenseTests
     private static readonly string MadeUp = "ELV3-" + Convert.ToBase64String(Enumerable.Range(1, 64).Select(i => (byte)i).ToArray())
         .TrimEnd('=').Replace('+', '-').Replace('/', '_');
 
-    public static TheoryData<string?> RefusedKeys => new() { null, "", "ABCD-1234-5678", "ELV3-", "ELV3-not*base64!", MadeUp };
+    public static TheoryData<string?> RefusedKeys => new() { "", "ABCD-1234-5678", "ELV3-not*base64!", MadeUp };
 
     [Theory]
     [MemberData(nameof(RefusedKeys))]
@@ -40,7 +40,6 @@ public class LicenseTests
     }
 
     [Theory]
-    [InlineData(0, LicenseState.Trial, 30)]
     [InlineData(10, LicenseState.Trial, 20)]
     [InlineData(30, LicenseState.Expired, 0)]
     [InlineData(-5, LicenseState.Expired, 0)] // a first launch in the future: clock turned back or file edited

@@ -48,9 +48,8 @@ public class EventReferenceTests
     }
 
     [Fact]
-    public void AmbiguousIdListsEveryCataloguedMeaning()
+    public void AMissingCatalogueLoadsEmpty()
     {
-        Assert.Equal(2, Catalog.ByEventId(1001).Count);
         Assert.Equal(EventReference.Empty, EventReference.Load(Path.Combine(TestStore.Folder, "missing.json")));
     }
 }

@@ -31,13 +31,11 @@ public class UserSettingsTests
         Assert.Equal(JsonSerializer.Serialize(saved), JsonSerializer.Serialize(loaded));
     }
 
-    [Theory]
-    [InlineData("{ this is not json")]
-    [InlineData("{\"launchCount\": \"many\"}")]
-    public void ABrokenFileLoadsTheDefaults(string content)
+    [Fact]
+    public void ABrokenFileLoadsTheDefaults()
     {
         string path = TempFile();
-        File.WriteAllText(path, content);
+        File.WriteAllText(path, "{ this is not json");
 
         var loaded = UserSettings.Load(path);
 

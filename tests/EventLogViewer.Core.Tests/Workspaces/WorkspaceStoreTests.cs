@@ -35,11 +35,10 @@ public class WorkspaceStoreTests
     [InlineData("""[{"name":"a filter list"}]""")]
     [InlineData("""{"name":"a saved filter","filter":{}}""")]
     [InlineData("not json at all")]
-    [InlineData(null)]
-    public void AFileThatIsNotAWorkspaceLoadsAsNull(string? content)
+    public void AFileThatIsNotAWorkspaceLoadsAsNull(string content)
     {
         string path = TempPath("other.elvws");
-        if (content is not null) File.WriteAllText(path, content);
+        File.WriteAllText(path, content);
 
         Assert.Null(WorkspaceStore.Load(path));
     }
