@@ -48,12 +48,7 @@ public sealed partial class UiHost
         int generation = ++tab.Generation;
         var cancel = new CancellationTokenSource();
         tab.IndexCancel = cancel;
-        var progress = new Progress<EventIndexProgress>(p =>
-        {
-            if (generation != tab.Generation) return;
-            PostFrame(IpcEnvelope.EventFrame("event:indexProgress",
-                new { tabId = tab.Id, indexed = p.Indexed, done = p.Completed, elapsedMs = p.ElapsedMs }));
-        });
+        var progress = IndexProgress(tab, generation);
 
         var sw = Stopwatch.StartNew();
         OpenedEventSource opened;
@@ -62,20 +57,19 @@ public sealed partial class UiHost
             opened = await Task.Run(() => EventSourceFactory.Open(spec, _descriptions, progress, cancel.Token, session),
                 cancel.Token).ConfigureAwait(true);
         }
-        catch (OperationCanceledException)
+        catch (Exception ex)
         {
-            if (reuse is null && _tabs.Remove(tab.Id, out var removed)) removed.Dispose();
-            return Ok(request, new { cancelled = true });
-        }
-        catch (Exception)
-        {
-            // The page gets the denied or failure reply from the dispatcher; a tab made for this
-            // open must not stay behind empty.
-            if (reuse is null && _tabs.Remove(tab.Id, out var removed))
+            // A tab made for this open must not stay behind empty. Once a newer open has taken
+            // the tab over (that is what cancels this one, unless the tab was closed) it is the
+            // newer open's, and stays.
+            if (reuse is null && generation == tab.Generation && _tabs.Remove(tab.Id, out var removed))
             {
                 removed.Dispose();
                 if (_activeTab == removed.Id) _activeTab = _tabs.Keys.OrderBy(x => x).LastOrDefault();
             }
+            if (ex is OperationCanceledException)
+                return Ok(request, new { cancelled = true });
+            // The page gets the denied or failure reply from the dispatcher.
             throw;
         }
 
@@ -194,8 +188,8 @@ public sealed partial class UiHost
         var sw = Stopwatch.StartNew();
         try
         {
-            var groups = await Task.Run(() => column is not null ? CountByColumn(source, column, cancel.Token)
-                : by is "computer" or "user" ? CountByRowField(source, by, cancel.Token)
+            var groups = await Task.Run(() => column is not null || by is "computer" or "user"
+                ? CountByRows(source, by, column, cancel.Token)
                 : CountBySpine(source, by, cancel.Token), cancel.Token).ConfigureAwait(true);
             sw.Stop();
             if (generation != session.Generation) return Ok(request, new { items = Array.Empty<object>(), superseded = true });
@@ -270,37 +264,26 @@ public sealed partial class UiHost
         return groups;
     }
 
-    private static Dictionary<string, SummaryGroup> CountByRowField(IEventSource source, string by, CancellationToken cancel)
+    /// <summary>
+    /// Groups by a value only the rows hold: the computer or user, or a custom column rendered
+    /// from each row's XML.
+    /// </summary>
+    private static Dictionary<string, SummaryGroup> CountByRows(IEventSource source, string by, CustomColumn? column, CancellationToken cancel)
     {
-        var groups = new Dictionary<string, SummaryGroup>(StringComparer.OrdinalIgnoreCase);
+        var groups = new Dictionary<string, SummaryGroup>(column is null ? StringComparer.OrdinalIgnoreCase : StringComparer.Ordinal);
+        var columns = column is null ? null : new[] { column };
         for (int offset = 0; offset < source.Count; offset += ExportService.ChunkSize)
         {
             cancel.ThrowIfCancellationRequested();
             var window = source.GetWindow(offset, ExportService.ChunkSize, false);
             if (window.Rows.Count == 0) break;
-            foreach (var row in window.Rows)
-            {
-                var value = (by == "computer" ? row.Computer : row.UserName) ?? string.Empty;
-                Tally(groups, value, value, value, row.Index);
-            }
-        }
-        return groups;
-    }
-
-    private static Dictionary<string, SummaryGroup> CountByColumn(IEventSource source, CustomColumn column, CancellationToken cancel)
-    {
-        var groups = new Dictionary<string, SummaryGroup>(StringComparer.Ordinal);
-        var columns = new[] { column };
-        for (int offset = 0; offset < source.Count; offset += ExportService.ChunkSize)
-        {
-            cancel.ThrowIfCancellationRequested();
-            var window = source.GetWindow(offset, ExportService.ChunkSize, false);
-            if (window.Rows.Count == 0) break;
-            var values = ComputeCustom(source, window.Rows, columns);
+            var custom = columns is null ? null : ComputeCustom(source, window.Rows, columns);
             for (int k = 0; k < window.Rows.Count; k++)
             {
-                var value = values[k] is { } cells && cells.TryGetValue(column.Id, out var v) ? v ?? string.Empty : string.Empty;
-                Tally(groups, value, value, value, window.Rows[k].Index);
+                var row = window.Rows[k];
+                var value = (custom is not null ? custom[k].GetValueOrDefault(column!.Id)
+                             : by == "computer" ? row.Computer : row.UserName) ?? string.Empty;
+                Tally(groups, value, value, value, row.Index);
             }
         }
         return groups;
@@ -364,15 +347,7 @@ public sealed partial class UiHost
             "microsoft" or "learn" => "https://learn.microsoft.com/en-us/search/?terms=" + terms,
             _ => "https://www.bing.com/search?q=" + terms,
         };
-        try
-        {
-            Process.Start(new ProcessStartInfo(url) { UseShellExecute = true });
-            return Task.FromResult(Ok(request, new { opened = true, url }));
-        }
-        catch (Exception ex)
-        {
-            return Task.FromResult(Ok(request, new { opened = false, url, error = ex.Message }));
-        }
+        return OpenInBrowser(request, url);
     }
 
     // ----- settings: time zones and the licence key --------------------------------------

@@ -48,18 +48,7 @@ public sealed partial class UiHost
             }
         }
         if (limit != int.MaxValue)
-        {
-            // Every field is copied as Print copies it; only the cap and the note differ.
-            options = new ExportOptions
-            {
-                Columns = options.Columns,
-                Indices = options.Indices,
-                Limit = limit,
-                TimeZone = options.TimeZone,
-                Title = options.Title,
-                Subtitle = trial ? TrialReportSubtitle(options.Subtitle) : options.Subtitle,
-            };
-        }
+            options = WithLimit(options, limit, trial);
 
         var path = !string.IsNullOrWhiteSpace(body.Path) ? body.Path
             : PickSaveFile(Loc.T("export.saveTitle"), ExportService.FilterOf(format),
@@ -106,7 +95,7 @@ public sealed partial class UiHost
                 rows = result.Rows,
                 truncated = result.Truncated,
                 trial,
-                limit = trial ? FreeExportRowLimit : limit,
+                limit,
                 elapsedMs = result.ElapsedMs,
                 size = new FileInfo(path).Length,
             });

@@ -105,21 +105,7 @@ public sealed partial class UiHost : IDisposable
         // the enforcement, and the printed page says what it is.
         var trial = !_licenseInfo.IsLicensed;
         if (trial)
-        {
-            // Rather than changing the options in place, this builds a new ExportOptions. Only
-            // Limit and Subtitle differ from what was asked for, and every other field is copied
-            // by hand. Any field later added to ExportOptions has to be copied here as well, or a
-            // free print will quietly fall back to that field's default.
-            options = new ExportOptions
-            {
-                Columns = options.Columns,
-                Indices = options.Indices,
-                Limit = FreeExportRowLimit,
-                TimeZone = options.TimeZone,
-                Title = options.Title,
-                Subtitle = TrialReportSubtitle(options.Subtitle),
-            };
-        }
+            options = WithLimit(options, FreeExportRowLimit, trial);
 
         // The GUID in the name keeps two prints, or two running copies of the app, from writing to
         // the same temp file.
@@ -154,6 +140,24 @@ public sealed partial class UiHost : IDisposable
         }
     }
 
+    /// <summary>
+    /// The options capped at <paramref name="limit"/> rows; a free copy's subtitle also carries
+    /// the trial note. Print and Export share it.
+    /// </summary>
+    private static ExportOptions WithLimit(ExportOptions options, int limit, bool trial) => new()
+    {
+        // Rather than changing the options in place, this builds a new ExportOptions. Only
+        // Limit and Subtitle differ from what was asked for, and every other field is copied
+        // by hand. Any field later added to ExportOptions has to be copied here as well, or a
+        // capped export will quietly fall back to that field's default.
+        Columns = options.Columns,
+        Indices = options.Indices,
+        Limit = limit,
+        TimeZone = options.TimeZone,
+        Title = options.Title,
+        Subtitle = trial ? TrialReportSubtitle(options.Subtitle) : options.Subtitle,
+    };
+
     /// <summary>The note a print places above the free report's table.</summary>
     private static string TrialReportSubtitle(string? subtitle)
     {
@@ -171,7 +175,7 @@ public sealed partial class UiHost : IDisposable
     /// <summary>The shared reference-code lookup used by exports.</summary>
     private static EventReference? ReferenceOrNull() => _sharedReference;
 
-    private static void TryDelete(string path)
+    internal static void TryDelete(string path)
     {
         // Errors are swallowed because this runs on cleanup paths where the file may be locked or
         // already gone. A throw here would hide the error that caused the cleanup.

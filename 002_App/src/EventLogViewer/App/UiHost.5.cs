@@ -302,13 +302,7 @@ public sealed partial class UiHost : System.IDisposable
         var cancel = new CancellationTokenSource();
         session.IndexCancel = cancel;
         _deepScanCancel = cancel;
-        var progress = new Progress<EventIndexProgress>(p =>
-        {
-            // Ignore a completion from a cancelled earlier scan of this tab.
-            if (generation != session.Generation) return;
-            PostFrame(IpcEnvelope.EventFrame("event:indexProgress",
-                new { tabId = session.Id, indexed = p.Indexed, done = p.Completed, elapsedMs = p.ElapsedMs }));
-        });
+        var progress = IndexProgress(session, generation);
 
         var sw = Stopwatch.StartNew();
         try
@@ -385,6 +379,15 @@ public sealed partial class UiHost : System.IDisposable
             });
         }
     }
+
+    /// <summary>Posts a tab's indexing progress to the page as <c>event:indexProgress</c>.</summary>
+    private Progress<EventIndexProgress> IndexProgress(LogSession session, int generation) => new(p =>
+    {
+        // Ignore a completion from a cancelled earlier scan of this tab.
+        if (generation != session.Generation) return;
+        PostFrame(IpcEnvelope.EventFrame("event:indexProgress",
+            new { tabId = session.Id, indexed = p.Indexed, done = p.Completed, elapsedMs = p.ElapsedMs }));
+    });
 
     private static bool IsAccessDenied(Exception e)
     {
@@ -483,10 +486,14 @@ public sealed partial class UiHost : System.IDisposable
     }
 
     private Task<IpcEnvelope> OpenBuyPage(IpcEnvelope request)
+        => OpenInBrowser(request, "https://www.shop.example/order/?id=96");
+
+    /// <summary>Opens a web page in the default browser (the page itself may not leave https://app/).</summary>
+    private Task<IpcEnvelope> OpenInBrowser(IpcEnvelope request, string url)
     {
         try
         {
-            Process.Start(new ProcessStartInfo("https://www.shop.example/order/?id=96") { UseShellExecute = true });
+            Process.Start(new ProcessStartInfo(url) { UseShellExecute = true });
             return Task.FromResult(Ok(request, new { opened = true }));
         }
         catch (Exception ex)

@@ -7,7 +7,6 @@ using Microsoft.Web.WebView2.Core;
 using Microsoft.Web.WebView2.Wpf;
 using EventLogViewer.Core.Export;
 using EventLogViewer.Core.Presets;
-using EventLogViewer.Core.Monitoring;
 
 namespace EventLogViewer.App;
 
