@@ -235,11 +235,11 @@ Public Class clsEventLogView
             Hour = Format(gDate, "HH")
             Minutes = Format(gDate, "mm")
 
-            ' With 15, minute 53 rounds to (53+7)\15*15 = 60, which is carried into the hour.
+            ' A result of 60 or more is carried: with a step of 21, 08:53 rounds to 09:03.
             Dim retMinutse As Integer = RoundTime(Minutes, ROUND_MINUTES)
-            If retMinutse = 60 Then
+            If retMinutse >= 60 Then
                 Hour += 1
-                Minutes = 0
+                Minutes = retMinutse - 60
             Else
                 Minutes = retMinutse
             End If

@@ -7,9 +7,8 @@ Public Class clsMain
         frmSplashWindow.ConfigSplash("Timecardログ取得", "構築中 ", 250)
         clsSplash.ShowSplash(frm)
         Try
-            ' Any exception escaping the main form is shown in a message box. Application.Run rather
-            ' than ShowDialog: Mono's modal loop disables the forms of every thread, so the splash
-            ' ignored its Close button and refused to close.
+            ' Any exception escaping the main form is shown in a message box. Application.Run, not
+            ' ShowDialog, because Mono's modal loop disables the forms of every thread, the splash too.
             Application.Run(frm)
         Catch ex As Exception
             MessageBox.Show(ex.ToString, "エラー", MessageBoxButtons.OK)

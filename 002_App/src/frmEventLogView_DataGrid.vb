@@ -52,7 +52,7 @@ Public Class frmEventLogView_DataGrid
         ' holds the X11 driver's XlibLock. Binding and filtering scroll the grid, and each scroll
         ' waits for its NoExpose event; if the splash loop takes that event first, the wait never
         ' ends. Holding the same lock keeps the splash loop out until the grid is loaded.
-        SyncLock If(GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")?.GetField("XlibLock", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)?.GetValue(Nothing), Me)
+        SyncLock XlibLock()
             With Me
                 ' Bind before FitSizeDataGrid. The column styles it looks up by name are created when
                 ' a style is added to a grid already bound to a table of that name.
@@ -69,6 +69,27 @@ Public Class frmEventLogView_DataGrid
 
     End Sub
 
+    ''' <summary>
+    ''' Mono's XplatUIX11.XlibLock, found by reflection as it is private, or the form itself where
+    ''' there is no such lock, as on Windows.
+    ''' </summary>
+    Private Function XlibLock() As Object
+        Dim x11 As Type
+        Dim field As Reflection.FieldInfo = Nothing
+        Dim lockObject As Object = Nothing
+
+        x11 = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")
+        If Not x11 Is Nothing Then
+            field = x11.GetField("XlibLock", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        End If
+        If Not field Is Nothing Then
+            lockObject = field.GetValue(Nothing)
+        End If
+        If lockObject Is Nothing Then
+            lockObject = Me
+        End If
+        Return lockObject
+    End Function
 
     Private Sub RowFilterRefresh()
 
@@ -158,8 +179,8 @@ Public Class frmEventLogView_DataGrid
     End Sub
 
     Private Sub cmdCurrentMM_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCurrentMM.Click
-        ' Set through dtpMM like 前月 and 次月. Set on dtpYYYY, the filter was refreshed before the
-        ' binding had moved dtpMM, so it took the old month.
+        ' Set through dtpMM like 前月 and 次月: the filter refreshes when the binding moves dtpYYYY,
+        ' by which time dtpMM already holds the new month.
         Me.dtpMM.Value = Now
     End Sub
 

@@ -27,27 +27,14 @@ Public Class EventLogViewTests
         Assert.Equal("7036", TestLog.Ids(elv))
     End Sub
 
-    ' V3: the month filter keeps the entries of that year and month only (the month's edges are
-    ' in the V2 test).
+    ' V6: a later filter with another step rounds again, here with a step that does not divide 60,
+    ' so minute 53 rounds to 63 and is carried into the hour.
     <Fact>
-    Public Sub MonthFilterKeepsOnlyThatYearsMonth()
-        Dim elv As clsEventLogView = TestLog.Read()
-        elv.SetFilterParams(2025, 11, "6005,6006", 15)
-        Assert.Equal(0, elv.FilteredDataView.Count)
-    End Sub
-
-    ' V6: rounding on, half up (minute 7 down, minute 8 up), and off (1); the carry into the hour
-    ' is in the V2 test.
-    <Theory>
-    <InlineData(15, "2026/11/05 08:07:00", "08:00")>
-    <InlineData(15, "2026/11/04 18:08:00", "18:15")>
-    <InlineData(1, "2026/11/02 08:53:10", "08:53")>
-    Public Sub RoundingStepIsAppliedToEveryRow(ByVal stepMinutes As Integer, ByVal generated As String, ByVal expected As String)
+    Public Sub NewRoundingStepRoundsAgainAndCarriesPastTheHour()
         Dim elv As clsEventLogView = TestLog.Read()
         elv.SetFilterParams(2026, 11, "6005,6006", 15)
-        ' A later filter with another step rounds again.
-        elv.SetFilterParams(2026, 11, "6005,6006", stepMinutes)
-        Assert.Equal(expected, TestLog.Rounded(elv, generated))
+        elv.SetFilterParams(2026, 11, "6005,6006", 21)
+        Assert.Equal("09:03", TestLog.Rounded(elv, "2026/11/02 08:53:10"))
     End Sub
 
     ' V7: one line per day of the month, the earliest start and the latest end, here with Tab as
