@@ -28,6 +28,10 @@ public enum EventLogMode
 {
     /// <summary>Oldest events are overwritten.</summary>
     Circular = 0,
+    /// <summary>A full log is archived and a new one started.</summary>
+    AutoBackup = 1,
+    /// <summary>A full log keeps its events and takes no new ones.</summary>
+    Retain = 2,
 }
 
 /// <summary>How a remote session logs on.</summary>

@@ -2,8 +2,9 @@
 namespace System.Diagnostics.Eventing.Reader;
 
 /// <summary>
-/// The configuration of a channel. The store keeps no settings of its own, so each value follows
-/// from the channel's name and file the way Windows sets up a new channel.
+/// The configuration of a channel. Type and owner follow from the channel's name; enabled, log
+/// mode and maximum size are read from the channel file's root element (<c>enabled</c>,
+/// <c>logMode</c>, <c>maxSize</c>), with the values of a new Windows channel where it has none.
 /// </summary>
 public class EventLogConfiguration : IDisposable
 {
@@ -13,6 +14,11 @@ public class EventLogConfiguration : IDisposable
         ArgumentNullException.ThrowIfNull(logName);
         session ??= EventLogSession.GlobalSession;
         LogFilePath = Store.RequireChannel(session.Folder, logName);
+        var root = Store.Settings(LogFilePath);
+        IsEnabled = (bool?)root.Attribute("enabled") ?? true;
+        LogMode = Enum.TryParse<EventLogMode>((string?)root.Attribute("logMode"), true, out var mode) ? mode : EventLogMode.Circular;
+        // The Windows default of 20 MB.
+        MaximumSizeInBytes = (long?)root.Attribute("maxSize") ?? 20 * 1024 * 1024;
         var slash = logName.IndexOf('/');
         // Classic logs have no "/"; the part after it is the channel's type, the part before its owner.
         IsClassicLog = slash < 0;
@@ -29,17 +35,17 @@ public class EventLogConfiguration : IDisposable
     /// <summary>Path of the file holding the channel.</summary>
     public string LogFilePath { get; }
 
-    /// <summary>Whether the channel records events; every channel of the store does.</summary>
-    public bool IsEnabled => true;
+    /// <summary>Whether the channel records events.</summary>
+    public bool IsEnabled { get; }
 
     /// <summary>Whether this is a classic (pre-Vista) log.</summary>
     public bool IsClassicLog { get; }
 
     /// <summary>What happens when the log is full.</summary>
-    public EventLogMode LogMode => EventLogMode.Circular;
+    public EventLogMode LogMode { get; }
 
-    /// <summary>Maximum size of the log file; the Windows default of 20 MB.</summary>
-    public long MaximumSizeInBytes => 20 * 1024 * 1024;
+    /// <summary>Maximum size of the log file.</summary>
+    public long MaximumSizeInBytes { get; }
 
     /// <summary>The channel's type.</summary>
     public EventLogType LogType { get; }

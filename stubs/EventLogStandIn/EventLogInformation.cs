@@ -4,7 +4,7 @@ namespace System.Diagnostics.Eventing.Reader;
 /// <summary>The state of a channel's file or of a log file: counts, size and times.</summary>
 public sealed class EventLogInformation
 {
-    internal EventLogInformation(FileInfo file, long recordCount, long oldestRecordNumber)
+    internal EventLogInformation(FileInfo file, long recordCount, long oldestRecordNumber, long? maximumSize)
     {
         CreationTime = file.CreationTime;
         LastAccessTime = file.LastAccessTime;
@@ -12,8 +12,8 @@ public sealed class EventLogInformation
         FileSize = file.Length;
         RecordCount = recordCount;
         OldestRecordNumber = oldestRecordNumber;
-        // The store never fills: channels grow without a maximum.
-        IsLogFull = false;
+        // A log file (no maximum) is never full.
+        IsLogFull = file.Length >= maximumSize;
     }
 
     /// <summary>When the file was created (local time).</summary>

@@ -47,7 +47,8 @@ public class EventLogSession : IDisposable
             : File.Exists(logName) ? logName : throw EventLogException.For(2);
         var events = pathType == PathType.LogName ? Store.Load(file) : LogFile.Read(file);
         return new EventLogInformation(new FileInfo(file), events.Count,
-            events.Count == 0 ? 0 : events.Select((e, i) => EventLogRecord.RecordIdOf(e) ?? i + 1).Min());
+            events.Count == 0 ? 0 : events.Select((e, i) => EventLogRecord.RecordIdOf(e) ?? i + 1).Min(),
+            pathType == PathType.LogName ? new EventLogConfiguration(logName, this).MaximumSizeInBytes : null);
     }
 
     /// <summary>Removes every event of a channel.</summary>

@@ -122,10 +122,24 @@ internal static class Store
         return events;
     }
 
-    /// <summary>Empties a channel file, keeping the file (and so the channel).</summary>
+    /// <summary>
+    /// The root element of a channel file without its events; its attributes are the channel's
+    /// settings (see <see cref="EventLogConfiguration"/>).
+    /// </summary>
+    public static XElement Settings(string file)
+    {
+        using var stream = new FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite | FileShare.Delete);
+        using var reader = XmlReader.Create(stream, new XmlReaderSettings { ConformanceLevel = ConformanceLevel.Fragment, IgnoreComments = true });
+        reader.MoveToContent();
+        var root = (XElement)XNode.ReadFrom(reader);
+        root.RemoveNodes();
+        return root;
+    }
+
+    /// <summary>Empties a channel file, keeping the file and its settings (and so the channel).</summary>
     public static void Clear(string file)
     {
-        File.WriteAllText(file, "<Events>\n</Events>\n");
+        File.WriteAllText(file, Settings(file) + "\n");
         Cache.TryRemove(file, out _);
     }
 }

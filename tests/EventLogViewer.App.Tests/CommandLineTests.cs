@@ -4,6 +4,7 @@ using System.Reflection;
 using System.Text;
 using System.Text.RegularExpressions;
 using EventLogViewer.Core.Scheduling;
+using EventLogViewer.Core.Tests;
 using Xunit;
 
 namespace EventLogViewer.App.Tests;
@@ -283,42 +284,9 @@ public sealed class CommandLineTests : IDisposable
             Format = "html",
         });
         // The task runs the exe with the rest of the line; the exe's own name is dropped here.
-        var run = Cli(SplitWindowsCommandLine(command).Skip(1).ToArray());
+        var run = Cli(TestHelpers.SplitWindows(command).Skip(1).ToArray());
         Assert.Equal(0, run.Exit);
         Assert.Equal(4, run.Events);
         Assert.Contains("<table", File.ReadAllText(Out("scheduled report.html")));
-    }
-
-    /// <summary>Splits a command line as the Windows argument splitter does (quotes and backslashes).</summary>
-    private static List<string> SplitWindowsCommandLine(string line)
-    {
-        var args = new List<string>();
-        var current = new StringBuilder();
-        bool quoted = false, started = false;
-        for (int i = 0; i < line.Length; i++)
-        {
-            char c = line[i];
-            if (c == '\\')
-            {
-                int n = 0;
-                while (i < line.Length && line[i] == '\\') { n++; i++; }
-                if (i < line.Length && line[i] == '"')
-                {
-                    current.Append('\\', n / 2);
-                    if (n % 2 == 1) current.Append('"'); else quoted = !quoted;
-                    started = true;
-                }
-                else { current.Append('\\', n); i--; }
-            }
-            else if (c == '"') { quoted = !quoted; started = true; }
-            else if (!quoted && c is ' ' or '\t')
-            {
-                if (started || current.Length > 0) args.Add(current.ToString());
-                current.Clear(); started = false;
-            }
-            else current.Append(c);
-        }
-        if (started || current.Length > 0) args.Add(current.ToString());
-        return args;
     }
 }

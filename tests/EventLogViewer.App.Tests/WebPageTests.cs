@@ -1,7 +1,7 @@
 using System.Diagnostics;
-using System.Runtime.CompilerServices;
 using System.Text.Json;
 using System.Text.RegularExpressions;
+using EventLogViewer.Core.Tests;
 using Xunit;
 
 namespace EventLogViewer.App.Tests;
@@ -13,7 +13,7 @@ namespace EventLogViewer.App.Tests;
 /// </summary>
 public class WebPageTests
 {
-    private static readonly string AppFolder = FindAppFolder();
+    private static readonly string AppFolder = Path.Combine(TestHelpers.RepoRoot(), "002_App", "src", "EventLogViewer", "App");
 
     // The double answers with IpcEnvelope response frames and writes what it saw into the DOM,
     // where --dump-dom lets the test read it.
@@ -126,18 +126,5 @@ public class WebPageTests
         }
         Assert.True(process.ExitCode == 0, "Chromium failed: " + stderr.Result);
         return stdout.Result;
-    }
-
-    // The page and UiHost.cs are found by walking up from the build output, or from this source
-    // file when the output lives elsewhere (--artifacts-path), so the test project needs no copy.
-    private static string FindAppFolder([CallerFilePath] string source = "")
-    {
-        foreach (var start in new[] { AppContext.BaseDirectory, Path.GetDirectoryName(source) ?? "" })
-            for (var dir = new DirectoryInfo(start); dir is not null; dir = dir.Parent)
-            {
-                var candidate = Path.Combine(dir.FullName, "002_App", "src", "EventLogViewer", "App");
-                if (File.Exists(Path.Combine(candidate, "web", "index.html"))) return candidate;
-            }
-        throw new DirectoryNotFoundException("002_App/src/EventLogViewer/App/web not found above " + AppContext.BaseDirectory);
     }
 }

@@ -10,7 +10,7 @@ namespace EventLogViewer.Core.EventLog;
 /// Event source over the records carved out of a damaged .evtx file, a disk image or a raw volume
 /// (<see cref="EvtxCarver"/>), read without the event log service. Every row exists only as its
 /// XML, so rows carry their XML always and are flagged <see cref="EventRow.Recovered"/>; the
-/// carving counters are kept for the scan report.
+/// carver is kept for its counters in the scan report.
 /// </summary>
 public sealed class RecoveredEvtxSource : IEventSource
 {
@@ -60,22 +60,25 @@ public sealed class RecoveredEvtxSource : IEventSource
     public IReadOnlyList<EventSpineEntry> Spine => _spine;
 
     /// <summary>True when the file header's checksum fails or any chunk was bad.</summary>
-    public bool IsCorrupt { get; private set; }
+    public bool IsCorrupt => Carver.HeaderCorrupt || Carver.BadChunks > 0;
 
     /// <summary>Chunk signatures found.</summary>
-    public int Signatures { get; private set; }
+    public int Signatures => Carver.Signatures;
 
     /// <summary>Good chunks decoded, duplicates not counted.</summary>
-    public int ChunksFound { get; private set; }
+    public int ChunksFound => Carver.ChunksFound;
 
     /// <summary>Chunks whose header or checksums failed.</summary>
-    public int BadChunks { get; private set; }
+    public int BadChunks => Carver.BadChunks;
 
     /// <summary>Good chunks found again with the same content.</summary>
-    public int DuplicateChunks { get; private set; }
+    public int DuplicateChunks => Carver.DuplicateChunks;
 
     /// <summary>Bytes read from the file or volume.</summary>
-    public long BytesScanned { get; private set; }
+    public long BytesScanned => Carver.BytesScanned;
+
+    // The carver of the last scan counts for the scan report; all zero before Scan.
+    private EvtxCarver Carver { get; set; } = new();
 
     /// <inheritdoc/>
     public string ResolveProvider(ushort index) => _providers.Get(index);
@@ -123,12 +126,7 @@ public sealed class RecoveredEvtxSource : IEventSource
                 _providers.Intern(row.Provider), _channels.Intern(row.Channel), row.Level);
         }
 
-        Signatures = carver.Signatures;
-        ChunksFound = carver.ChunksFound;
-        BadChunks = carver.BadChunks;
-        DuplicateChunks = carver.DuplicateChunks;
-        BytesScanned = carver.BytesScanned;
-        IsCorrupt = carver.HeaderCorrupt || carver.BadChunks > 0;
+        Carver = carver;
         _spine = spine;
         _rows = rows;
         _indexed = true;

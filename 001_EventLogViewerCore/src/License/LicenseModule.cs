@@ -101,13 +101,21 @@ public sealed class LicenseModule
         key = key?.Trim();
         email = email?.Trim();
         if (string.IsNullOrEmpty(key))
+        {
             error = Loc.T("license.keyEmpty");
+        }
         else if (!key.StartsWith(KeyPrefix, StringComparison.OrdinalIgnoreCase))
+        {
             error = Loc.F("license.keyPrefix", ("prefix", KeyPrefix));
+        }
         else if (string.IsNullOrEmpty(email))
+        {
             error = Loc.T("license.emailNeeded");
+        }
         else if (!Verify(key, email))
+        {
             error = Loc.T("license.keyInvalid");
+        }
         else
         {
             settings.LicenseKey = key;

@@ -88,8 +88,8 @@ public class BinXmlTests
         "ElfChnk\0"u8.CopyTo(chunk);
         BitConverter.TryWriteBytes(chunk.AsSpan(40), 128);
         BitConverter.TryWriteBytes(chunk.AsSpan(48), (int)ms.Length);
-        BitConverter.TryWriteBytes(chunk.AsSpan(52), Crc(chunk.AsSpan(512, (int)ms.Length - 512)));
-        BitConverter.TryWriteBytes(chunk.AsSpan(124), Crc(chunk.AsSpan(128, 384), Crc(chunk.AsSpan(0, 120))));
+        BitConverter.TryWriteBytes(chunk.AsSpan(52), Crc32.Compute(chunk.AsSpan(512, (int)ms.Length - 512)));
+        BitConverter.TryWriteBytes(chunk.AsSpan(124), Crc32.Compute(chunk.AsSpan(128, 384), Crc32.Compute(chunk.AsSpan(0, 120))));
 
         var carver = new EvtxCarver();
         carver.Scan(new MemoryStream([.. new byte[100], .. chunk]), null, default);
@@ -122,16 +122,5 @@ public class BinXmlTests
         ms.Position = at;
         ms.Write(BitConverter.GetBytes(value));
         ms.Position = end;
-    }
-
-    private static uint Crc(ReadOnlySpan<byte> data, uint crc = 0)
-    {
-        crc = ~crc;
-        foreach (var b in data)
-        {
-            crc ^= b;
-            for (var k = 0; k < 8; k++) crc = (crc & 1) != 0 ? 0xEDB88320u ^ (crc >> 1) : crc >> 1;
-        }
-        return ~crc;
     }
 }

@@ -1,8 +1,7 @@
 using System.Buffers.Binary;
-using System.Diagnostics.Eventing.Reader;
-using System.Text;
 using EventLogViewer.Core.EventLog;
 using Xunit;
+using static EventLogViewer.Core.Tests.EventLog.StoreChannels;
 
 namespace EventLogViewer.Core.Tests.Dump;
 
@@ -16,7 +15,7 @@ public class DeepScanTests
     private const int ChunkSize = 0x10000;
     private const int HeaderSize = 4096;
 
-    private static readonly Lazy<string> Exported = new(() => Export("DumpScan", Events));
+    private static readonly Lazy<string> Exported = new(() => ExportToEvtx(MakeChannel("DumpScan", Minutes(Events))));
 
     [Fact]
     public void RecoversEveryEventOfAnExportedLog()
@@ -36,13 +35,12 @@ public class DeepScanTests
         var row = source.GetRow(0, withXml: true)!;
         Assert.True(row.Recovered);
         Assert.Equal(Events, row.RecordId);
-        Assert.Equal(1000 + (Events - 1) % 7, row.EventId);
-        Assert.Equal("Dump-Test", row.Provider);
+        Assert.Equal(100 + Events % 7, row.EventId);
+        Assert.Equal("P" + Events % 3, row.Provider);
         Assert.Equal("DumpScan", row.Channel);
-        Assert.Equal(Time(Events - 1), row.TimeCreatedUtc);
-        Assert.Equal("S-1-5-18", row.UserSid);
-        Assert.Equal(["1199", "a < b & 'c' 1199"], row.Properties);
-        Assert.Equal("Dump-Test", source.ResolveProvider(source.Spine[0].ProviderIndex));
+        Assert.Equal(Minutes(Events)[^1], row.TimeCreatedUtc);
+        Assert.Equal(["value " + Events], row.Properties);
+        Assert.Equal(row.Provider, source.ResolveProvider(source.Spine[0].ProviderIndex));
         Assert.Equal(Enumerable.Range(1, Events).Select(i => (long)i),
             source.Spine.Select(e => e.RecordId).Order());
     }
@@ -87,21 +85,10 @@ public class DeepScanTests
     public void CancellingHalfWayThrows()
     {
         using var cancel = new CancellationTokenSource();
-        var progress = new Inline(_ => cancel.Cancel());
+        var progress = new SyncProgress<EventIndexProgress>(_ => cancel.Cancel());
 
         Assert.ThrowsAny<OperationCanceledException>(() =>
             EventSourceFactory.DeepScan(Spec(Exported.Value), progress, null, cancel.Token));
-    }
-
-    [Fact]
-    public void TrialLimitedRowsStopAtTheLimit()
-    {
-        using var trial = new TrialLimitedSource(DeepScan(Exported.Value).Source, 20);
-
-        Assert.True(trial.IsTruncated);
-        Assert.Equal(20, trial.Count);
-        Assert.Equal(20, trial.GetWindow(0, 512, withDescriptions: false).Rows.Count);
-        Assert.Null(trial.GetRow(20, withXml: true));
     }
 
     [Fact]
@@ -116,39 +103,10 @@ public class DeepScanTests
 
     private static EventQuerySpec Spec(string path) => new() { Targets = [EventLogTarget.File(path)] };
 
-    private static DateTime Time(int i) => new DateTime(2026, 1, 2, 3, 4, 5, DateTimeKind.Utc).AddSeconds(i * 37);
-
     private static string Write(string name, byte[] bytes)
     {
         var path = Path.Combine(TestStore.Folder, Guid.NewGuid().ToString("N") + name);
         File.WriteAllBytes(path, bytes);
         return path;
-    }
-
-    /// <summary>A channel of <paramref name="count"/> events, exported by the stand-in to an .evtx file.</summary>
-    private static string Export(string channel, int count)
-    {
-        var xml = new StringBuilder("<Events>");
-        for (var i = 0; i < count; i++)
-        {
-            xml.Append("<Event xmlns=\"http://schemas.microsoft.com/win/2004/08/events/event\"><System>")
-               .Append("<Provider Name=\"Dump-Test\"/><EventID>").Append(1000 + i % 7).Append("</EventID>")
-               .Append("<Level>").Append(1 + i % 5).Append("</Level><Task>0</Task><Keywords>0x80000000000000</Keywords>")
-               .Append("<TimeCreated SystemTime=\"").Append(Time(i).ToString("yyyy-MM-ddTHH:mm:ss.fffffffZ")).Append("\"/>")
-               .Append("<EventRecordID>").Append(i + 1).Append("</EventRecordID><Channel>").Append(channel)
-               .Append("</Channel><Computer>WS-01</Computer><Security UserID=\"S-1-5-18\"/></System><EventData>")
-               .Append("<Data Name=\"Index\">").Append(i).Append("</Data><Data Name=\"Text\">a &lt; b &amp; 'c' ")
-               .Append(i).Append("</Data></EventData></Event>\n");
-        }
-        File.WriteAllText(Path.Combine(TestStore.Folder, channel + ".xml"), xml.Append("</Events>").ToString());
-        var path = Path.Combine(TestStore.Folder, channel + ".evtx");
-        EventLogSession.GlobalSession.ExportLogAndMessages(channel, PathType.LogName, "*", path);
-        return path;
-    }
-
-    /// <summary>Reports on the scanning thread itself, so cancelling takes effect before the scan goes on.</summary>
-    private sealed class Inline(Action<EventIndexProgress> report) : IProgress<EventIndexProgress>
-    {
-        public void Report(EventIndexProgress value) => report(value);
     }
 }

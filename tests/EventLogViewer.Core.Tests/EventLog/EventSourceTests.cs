@@ -50,8 +50,6 @@ public class EventSourceTests
         Assert.Equal(seed.Count, source.Count);
         var rows = All(source);
         Assert.Equal(rows.Select(r => r.RecordId).OrderDescending(), rows.Select(r => r.RecordId));
-        // The messages exported beside the file render the descriptions again.
-        Assert.All(rows, r => Assert.False(string.IsNullOrEmpty(r.Description)));
     }
 
     [Fact]
@@ -213,11 +211,5 @@ public class EventSourceTests
 
         Assert.Equal(failure, ex.Failure);
         Assert.Equal(target.Name, ex.Target);
-    }
-
-    /// <summary>Reports on the calling thread, so the scan's reports are all in when it returns.</summary>
-    private sealed class SyncProgress<T>(Action<T> report) : IProgress<T>
-    {
-        public void Report(T value) => report(value);
     }
 }

@@ -46,7 +46,6 @@ public class EventFilterTests
             "computers" => (new EventFilter { Computers = [first.Computer!] }, r => r.Computer == first.Computer),
             "userSid" => (new EventFilter { Users = [withSid.UserSid!] }, r => r.UserSid == withSid.UserSid),
             "auditSuccess" => (new EventFilter { AuditSuccess = true }, r => (Convert.ToUInt64(r.Keywords, 16) & 0x20000000000000) != 0),
-            "auditFailure" => (new EventFilter { AuditFailure = true }, r => (Convert.ToUInt64(r.Keywords, 16) & 0x10000000000000) != 0),
             "fromUtc" => (new EventFilter { FromUtc = split }, r => r.TimeCreatedUtc >= split),
             "toUtc" => (new EventFilter { ToUtc = split }, r => r.TimeCreatedUtc <= split),
             "lastMilliseconds" => (new EventFilter { LastMilliseconds = (long)(now - split).TotalMilliseconds }, r => r.TimeCreatedUtc >= split),

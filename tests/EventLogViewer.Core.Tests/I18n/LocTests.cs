@@ -1,4 +1,3 @@
-using System.Runtime.CompilerServices;
 using System.Text.RegularExpressions;
 using EventLogViewer.Core.I18n;
 using Xunit;
@@ -14,20 +13,11 @@ public class LocTests
         return service.CurrentCatalog();
     }
 
-    // Walks up from the test binaries; a build with its artifacts outside the tree walks up from this source file instead.
-    private static string RepoRoot([CallerFilePath] string source = "") =>
-        new[] { AppContext.BaseDirectory, Path.GetDirectoryName(source)! }.Select(start =>
-        {
-            var dir = new DirectoryInfo(start);
-            while (dir is not null && !Directory.Exists(Path.Combine(dir.FullName, "001_EventLogViewerCore"))) dir = dir.Parent;
-            return dir?.FullName;
-        }).FirstOrDefault(d => d is not null) ?? throw new DirectoryNotFoundException("repository root");
-
     [Fact]
     public void CatalogHoldsEveryKeyAndPlaceholderTheCodeUses()
     {
         var catalog = EnglishCatalog();
-        string root = RepoRoot();
+        string root = TestHelpers.RepoRoot();
         var sources = new[] { "001_EventLogViewerCore/src", "002_App/src/EventLogViewer/App" }
             .SelectMany(d => Directory.EnumerateFiles(Path.Combine(root, d), "*.cs", SearchOption.AllDirectories))
             .Select(File.ReadAllText).ToList();

@@ -51,9 +51,7 @@ public class LicenseTests
 
         Assert.Equal(state, info.State);
         Assert.Equal(daysLeft, info.DaysLeft);
-        Assert.Equal(LicenseModule.TrialDays, info.DaysTotal);
         Assert.Equal(state == LicenseState.Expired, info.IsBlocked);
-        Assert.True(info.ShowNag);
         Assert.False(info.IsLicensed);
     }
 

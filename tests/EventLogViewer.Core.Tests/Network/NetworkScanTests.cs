@@ -36,7 +36,7 @@ public class NetworkScanTests
     public async Task AScanOfLoopbackReportsProgressAndHonoursCancellation()
     {
         var reports = new List<NetworkScanProgress>();
-        var progress = new SyncProgress(reports);
+        var progress = new SyncProgress<NetworkScanProgress>(r => { lock (reports) reports.Add(r); });
         using var bound = new CancellationTokenSource(TimeSpan.FromSeconds(20));
 
         var hosts = await NetworkScan.ScanAsync(new[] { IPAddress.Loopback }, false, progress, bound.Token);
@@ -50,10 +50,5 @@ public class NetworkScanTests
         cancelled.Cancel();
         await Assert.ThrowsAnyAsync<OperationCanceledException>(() =>
             NetworkScan.ScanAsync(Enumerable.Repeat(IPAddress.Loopback, 8).ToList(), false, progress, cancelled.Token));
-    }
-
-    private sealed class SyncProgress(List<NetworkScanProgress> reports) : IProgress<NetworkScanProgress>
-    {
-        public void Report(NetworkScanProgress value) { lock (reports) reports.Add(value); }
     }
 }

@@ -1,4 +1,3 @@
-using System.Text;
 using EventLogViewer.Core.Scheduling;
 using Xunit;
 
@@ -6,35 +5,6 @@ namespace EventLogViewer.Core.Tests.Scheduling;
 
 public class ScheduledTaskCommandTests
 {
-    // Splits a command line as Windows does (CommandLineToArgvW rules).
-    private static List<string> SplitWindows(string line)
-    {
-        var args = new List<string>();
-        var current = new StringBuilder();
-        bool quoted = false, any = false;
-        for (int i = 0; i < line.Length; i++)
-        {
-            char c = line[i];
-            if (c == '\\')
-            {
-                int n = 0;
-                while (i + n < line.Length && line[i + n] == '\\') n++;
-                bool beforeQuote = i + n < line.Length && line[i + n] == '"';
-                current.Append('\\', beforeQuote ? n / 2 : n);
-                // An odd run escapes the quote; an even run leaves it to open or close quoting.
-                i += beforeQuote && n % 2 == 1 ? n : n - 1;
-                if (beforeQuote && n % 2 == 1) current.Append('"');
-                any = true;
-                continue;
-            }
-            if (c == '"') { quoted = !quoted; any = true; }
-            else if (c == ' ' && !quoted) { if (any) args.Add(current.ToString()); current.Clear(); any = false; }
-            else { current.Append(c); any = true; }
-        }
-        if (any) args.Add(current.ToString());
-        return args;
-    }
-
     [Fact]
     public void TheExportCommandSplitsIntoTheArgumentsTheCommandLineReads()
     {
@@ -54,14 +24,14 @@ public class ScheduledTaskCommandTests
             @"C:\Program Files\ELV\EventLogViewer.exe", "/export", "System,Application",
             "--xpath", "*[EventData[Data[@Name='Q'] = \"a b\"]]", "--columns", "Level,EventId",
             "--last", "7d", "--to", @"C:\Reports\weekly report.csv", "--format", "csv",
-        }, SplitWindows(command));
+        }, TestHelpers.SplitWindows(command));
         Assert.False(ScheduledTaskCommand.IsTaskRunTooLong(command));
     }
 
     [Fact]
     public void AnAnswerOrPresetBringsItsOwnLogsAndAnUnreadableSpanIsLeftOut()
     {
-        var answer = SplitWindows(ScheduledTaskCommand.BuildExportCommand(new ScheduledExport
+        var answer = TestHelpers.SplitWindows(ScheduledTaskCommand.BuildExportCommand(new ScheduledExport
         {
             ExePath = @"C:\elv\EventLogViewer.exe", Channels = new[] { "Microsoft-Windows-TaskScheduler/Operational" },
             AnswerId = "a1", Last = "all", ReportPath = @"C:\r\out.html", Format = "html",
@@ -70,7 +40,7 @@ public class ScheduledTaskCommandTests
 
         var preset = ScheduledTaskCommand.BuildExportCommand(new ScheduledExport
             { ExePath = "x.exe", PresetId = "logons", XPath = "*", Last = "24h", ReportPath = new string('r', 300) });
-        Assert.Equal(new[] { "x.exe", "/export", "--preset", "logons", "--last", "24h", "--to" }, SplitWindows(preset).Take(7));
+        Assert.Equal(new[] { "x.exe", "/export", "--preset", "logons", "--last", "24h", "--to" }, TestHelpers.SplitWindows(preset).Take(7));
         Assert.True(ScheduledTaskCommand.IsTaskRunTooLong(preset));
     }
 

@@ -236,11 +236,11 @@ public sealed partial class UiHost
                 case "level":
                     Tally(groups, e.Level.ToString(), (int)e.Level, ExportRowFormatter.LevelName((byte)e.Level), i);
                     break;
-                case "provider" or "source":
+                case "provider":
                     var provider = source.ResolveProvider(e.ProviderIndex) ?? string.Empty;
                     Tally(groups, provider, provider, provider, i);
                     break;
-                case "channel" or "log":
+                case "channel":
                     var channel = source.ResolveChannel(e.ChannelIndex) ?? string.Empty;
                     Tally(groups, channel, channel, channel, i);
                     break;
@@ -344,7 +344,7 @@ public sealed partial class UiHost
         var terms = Uri.EscapeDataString(($"{body.Provider} event {body.EventId}").Trim());
         var url = (body.Where ?? string.Empty).ToLowerInvariant() switch
         {
-            "microsoft" or "learn" => "https://learn.microsoft.com/en-us/search/?terms=" + terms,
+            "learn" => "https://learn.microsoft.com/en-us/search/?terms=" + terms,
             _ => "https://www.bing.com/search?q=" + terms,
         };
         return OpenInBrowser(request, url);
