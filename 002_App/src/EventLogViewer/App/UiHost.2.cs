@@ -399,8 +399,8 @@ public sealed partial class UiHost
         try
         {
             var info = await Task.Run(() => _remote.Connect(machine, body!.Domain, body.User, body.Password));
-            var channels = await Task.Run(() => ChannelCatalog.Enumerate(_remote.For(machine)));
-            _remoteChannels[machine] = channels;
+            var channels = await Task.Run(() => ChannelCatalog.Enumerate(_remote.For(info.Machine)));
+            _remoteChannels[info.Machine] = channels;
             return Ok(request, new
             {
                 ok = true, machine = info.Machine, user = info.User, auth = info.Auth.ToString(),

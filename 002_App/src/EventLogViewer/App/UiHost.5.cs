@@ -533,6 +533,7 @@ public sealed partial class UiHost : System.IDisposable
         }
 
         // Close after the response leaves — the new UAC-elevated process replaces this one.
+        _exiting = true;
         _dispatcher.BeginInvoke(() => _window.Close());
         return Task.FromResult(Ok(request, new { restarted = true }));
     }
@@ -540,9 +541,16 @@ public sealed partial class UiHost : System.IDisposable
     private Task<IpcEnvelope> ExitApp(IpcEnvelope request)
     {
         // Respond first, then close on the next dispatcher turn (matches RestartElevated).
+        _exiting = true;
         _dispatcher.BeginInvoke(() => _window.Close());
         return Task.FromResult(Ok(request, new { exited = true }));
     }
+
+    /// <summary>
+    /// True when closing the window should only hide it: the reader keeps watching when it is
+    /// closed and the monitor is running. Exit and the elevated restart still end the program.
+    /// </summary>
+    public bool HidesOnClose => !_exiting && _settings.KeepWatching && _monitor.IsRunning;
 
     private static void CloseSession(LogSession session)
     {

@@ -46,6 +46,7 @@ public sealed partial class UiHost : IDisposable
 
     private bool _initialized;
     private bool _disposed;
+    private bool _exiting;
     private LicenseInfo _licenseInfo;
     private const int PdfRowLimit = 5000;
     private const int FreeExportRowLimit = 20;

@@ -15,7 +15,7 @@
     rows: [], sel: -1, row: null, checked: new Set(), marks: new Set(), settings: {},
     columns: [], custom: [], colorRules: [], answers: [], presets: [], filterPresets: [],
     rules: [], machines: {}, zones: [], timeFormat: null, elevated: false, recovery: false,
-    licensed: false, liveTimer: 0,
+    licensed: false, licenseState: null, liveTimer: 0,
   };
 
   // ── Text ────────────────────────────────────────────────────────────────
@@ -200,9 +200,9 @@
         li.append(box);
         const a = el('a', n.title || n.channel); a.href = '#';
         a.title = n.channel + (n.denied ? ' · ' + t('web.denied') : '');
-        a.addEventListener('click', e => { e.preventDefault(); openTarget({ kind: 'channel', name: n.channel, names: [n.channel], title: n.title || n.channel, machine: machine || null }); });
+        a.addEventListener('click', e => { e.preventDefault(); openTarget({ kind: 'channel', name: n.channel, names: [n.channel], title: machine ? null : n.title || n.channel, machine: machine || null }); });
         li.append(a);
-        if (n.count != null) li.append(el('span', ' ' + n.count, 'dim'));
+        if (n.count != null && n.count >= 0) li.append(el('span', ' ' + n.count, 'dim'));
         if (n.denied) li.append(el('span', ' (' + t('web.locked') + ')', 'dim'));
       } else {
         li.append(el('b', n.title));
@@ -350,7 +350,7 @@
     if (!picks.length) { say(t('web.checkSome'), 'warn'); return; }
     const names = picks.map(p => p.value);
     const machine = picks[0].dataset.machine || null;
-    openTarget({ kind: 'channel', name: names[0], names, title: names.join(' + '), machine });
+    openTarget({ kind: 'channel', name: names[0], names, title: machine ? null : names.join(' + '), machine });
   }
 
   function openMixed() {
@@ -689,8 +689,9 @@
     const r = await call('ui.getSummary', { by: $('sumBy').value, top: Number($('sumTop').value) || 40, byColumn });
     if (!r || r.superseded || r.cancelled) return;
     const table = el('table', null, 'kv');
+    const inZone = r.by === 'day' || r.by === 'hour';
     (r.items || []).forEach(it => {
-      const tr = el('tr'), a = el('a', it.label || it.value); a.href = '#';
+      const tr = el('tr'), a = el('a', inZone ? fmtTime(it.value) : it.label || it.value); a.href = '#';
       a.addEventListener('click', e => { e.preventDefault(); goToIndex(it.first); });
       const td = el('td'); td.append(a);
       tr.append(td, el('td', it.count));
@@ -1005,12 +1006,17 @@
   }
 
   // ── Schedules ──────────────────────────────────────────────────────────
-  const scheduleRequest = () => ({
-    taskName: $('scName').value, kind: $('scKind').value, time: $('scTime').value, day: $('scDay').value,
-    channels: list($('scChannels').value), presetId: $('scPreset').value || null, xPath: $('scXPath').value || null,
-    columns: S.columns.length ? S.columns : DEFAULT_COLS, last: $('scLast').value || null, reportPath: $('scPath').value,
-    format: $('scFormat').value, answerId: $('scAnswer').value || null,
-  });
+  // A picked preset or answer sends its own logs, so the host sees when the task needs highest
+  // privileges; columns go only when the reader chose them, so the preset's or answer's own stay.
+  const scheduleRequest = () => {
+    const picked = S.presets.find(p => p.id === $('scPreset').value) || S.answers.find(a => a.id === $('scAnswer').value);
+    return {
+      taskName: $('scName').value, kind: $('scKind').value, time: $('scTime').value, day: $('scDay').value,
+      channels: picked ? picked.channels || [] : list($('scChannels').value), presetId: $('scPreset').value || null, xPath: $('scXPath').value || null,
+      columns: S.columns, last: $('scLast').value || null, reportPath: $('scPath').value,
+      format: $('scFormat').value, answerId: $('scAnswer').value || null,
+    };
+  };
 
   async function schedule(command) {
     const r = await call(command, scheduleRequest());
@@ -1073,7 +1079,10 @@
       : l.blocked ? t('web.trialOver') : f('web.trialDays', { left: l.daysLeft, total: l.daysTotal });
     $('licenseState').textContent = text + ' · ' + l.state;
     $('licenseBadge').textContent = l.licensed ? '' : text;
-    if (l.showNag && !l.licensed) say(text, 'warn', [[t('web.buy'), buy]]);
+    // Said when the licence state changes (at start, when a key is applied), not on each settings round trip.
+    const changed = S.licenseState !== l.state;
+    S.licenseState = l.state;
+    if (changed && l.showNag && !l.licensed) say(text, 'warn', [[t('web.buy'), buy]]);
   }
 
   async function loadSettings() { applySettings(await call('ui.getSettings')); }
@@ -1149,7 +1158,7 @@
     if (!b) return;
     catalog = b.catalog || {};
     translate();
-    $('version').textContent = (b.appVersion || '') + (b.buildStamp ? ' · ' + b.buildStamp : '');
+    $('version').textContent = b.buildStamp || b.appVersion || '';
     S.elevated = !!b.isElevated;
     S.recovery = !!b.recoveryAvailable;
     $('elevated').textContent = S.elevated ? t('web.elevated') : '';
