@@ -124,15 +124,20 @@ internal static class Store
 
     /// <summary>
     /// The root element of a channel file without its events; its attributes are the channel's
-    /// settings (see <see cref="EventLogConfiguration"/>).
+    /// settings (see <see cref="EventLogConfiguration"/>). Only the start tag is read, so the
+    /// events are not parsed and a half-written append does not matter.
     /// </summary>
     public static XElement Settings(string file)
     {
         using var stream = new FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite | FileShare.Delete);
         using var reader = XmlReader.Create(stream, new XmlReaderSettings { ConformanceLevel = ConformanceLevel.Fragment, IgnoreComments = true });
         reader.MoveToContent();
-        var root = (XElement)XNode.ReadFrom(reader);
-        root.RemoveNodes();
+        var root = new XElement(XNamespace.Get(reader.NamespaceURI) + reader.LocalName);
+        while (reader.MoveToNextAttribute())
+        {
+            // The default namespace declaration is named plain "xmlns" in LINQ to XML.
+            root.Add(new XAttribute(reader.Name == "xmlns" ? "xmlns" : XNamespace.Get(reader.NamespaceURI) + reader.LocalName, reader.Value));
+        }
         return root;
     }
 

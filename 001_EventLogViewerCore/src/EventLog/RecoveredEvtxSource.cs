@@ -20,6 +20,8 @@ public sealed class RecoveredEvtxSource : IEventSource
     private IReadOnlyList<EventRow> _rows = [];
     private IReadOnlyList<EventSpineEntry> _spine = [];
     private volatile bool _indexed;
+    // The carver of the last scan counts for the scan report; all zero before Scan.
+    private EvtxCarver _carver = new();
 
     /// <summary>A source over the first target of <paramref name="spec"/>; <see cref="Scan"/> fills it.</summary>
     /// <param name="spec">Names the file or volume to scan, and the display order.</param>
@@ -60,25 +62,23 @@ public sealed class RecoveredEvtxSource : IEventSource
     public IReadOnlyList<EventSpineEntry> Spine => _spine;
 
     /// <summary>True when the file header's checksum fails or any chunk was bad.</summary>
-    public bool IsCorrupt => Carver.HeaderCorrupt || Carver.BadChunks > 0;
+    public bool IsCorrupt => _carver.HeaderCorrupt || _carver.BadChunks > 0;
 
     /// <summary>Chunk signatures found.</summary>
-    public int Signatures => Carver.Signatures;
+    public int Signatures => _carver.Signatures;
 
     /// <summary>Good chunks decoded, duplicates not counted.</summary>
-    public int ChunksFound => Carver.ChunksFound;
+    public int ChunksFound => _carver.ChunksFound;
 
     /// <summary>Chunks whose header or checksums failed.</summary>
-    public int BadChunks => Carver.BadChunks;
+    public int BadChunks => _carver.BadChunks;
 
     /// <summary>Good chunks found again with the same content.</summary>
-    public int DuplicateChunks => Carver.DuplicateChunks;
+    public int DuplicateChunks => _carver.DuplicateChunks;
 
     /// <summary>Bytes read from the file or volume.</summary>
-    public long BytesScanned => Carver.BytesScanned;
+    public long BytesScanned => _carver.BytesScanned;
 
-    // The carver of the last scan counts for the scan report; all zero before Scan.
-    private EvtxCarver Carver { get; set; } = new();
 
     /// <inheritdoc/>
     public string ResolveProvider(ushort index) => _providers.Get(index);
@@ -126,7 +126,7 @@ public sealed class RecoveredEvtxSource : IEventSource
                 _providers.Intern(row.Provider), _channels.Intern(row.Channel), row.Level);
         }
 
-        Carver = carver;
+        _carver = carver;
         _spine = spine;
         _rows = rows;
         _indexed = true;
