@@ -113,7 +113,7 @@ public static class EventLogFailure
     };
 
     private static bool LooksLikeFile(string target) =>
-        !string.IsNullOrEmpty(target) && (target.Contains('\\') || target.Contains('/') || target.Contains('.'));
+        !string.IsNullOrEmpty(target) && (target.Contains('\\') || Path.IsPathRooted(target));
 }
 
 /// <summary>

@@ -85,7 +85,7 @@ public sealed class FilteredEventSource(IEventSource inner, IReadOnlyList<int> m
         // Offsets past the end give an empty window rather than an error.
         int count = Math.Max(0, Math.Min(limit, _map.Length - offset));
         var innerIndices = new int[count];
-        Array.Copy(_map, offset, innerIndices, 0, count);
+        if (count > 0) Array.Copy(_map, offset, innerIndices, 0, count);
 
         // RowFetch may return fewer rows than asked, so reindexing runs over rows.Count, not
         // count.

@@ -24,9 +24,10 @@ public static class SnapshotWriter
         ArgumentNullException.ThrowIfNull(source);
         ArgumentException.ThrowIfNullOrWhiteSpace(path);
 
-        // File.Create overwrites an existing file; if an exception is thrown mid-write, a partial,
-        // unterminated JSON file is left behind.
-        using var stream = File.Create(path);
+        // The rows go to a temp file beside the target, which replaces the target only once it is
+        // complete, so a cancel or error mid-write leaves an existing snapshot as it was.
+        string temp = path + ".tmp";
+        using var stream = File.Create(temp);
         using var writer = new Utf8JsonWriter(stream, new JsonWriterOptions { Indented = false });
 
         writer.WriteStartObject();
@@ -97,6 +98,9 @@ public static class SnapshotWriter
         writer.WriteEndArray();
         writer.WriteEndObject();
         writer.Flush();
+        writer.Dispose();
+        stream.Dispose();
+        File.Move(temp, path, overwrite: true);
         return count;
     }
 

@@ -26,7 +26,7 @@ public sealed class WindowsEventSource : IEventSource, IDisposable
     private readonly StringPool _providers = new();
     private readonly StringPool _channels = new();
     private readonly List<EventSpineEntry> _spine = [];
-    private readonly List<EventBookmark> _bookmarks = [];
+    private readonly List<EventBookmark?> _bookmarks = [];
 
     private readonly object _readGate = new();
     private EventLogReader? _reader;
@@ -253,7 +253,7 @@ public sealed class WindowsEventSource : IEventSource, IDisposable
         // details are read through.
         using var reader = CreateReader();
         var buffer = new List<EventSpineEntry>(1024);
-        var bookmarks = new List<EventBookmark>(4);
+        var bookmarks = new List<EventBookmark?>(4);
         var sequence = 0;
         var nextReport = 2000;
 
@@ -282,10 +282,10 @@ public sealed class WindowsEventSource : IEventSource, IDisposable
             using (record)
             {
                 // A bookmark is taken at forward positions 0, 512, 1024…, so bookmark slot k marks
-                // position k × BookmarkStride.
+                // position k × BookmarkStride; a record that gives none leaves its slot empty.
                 if (sequence % BookmarkStride == 0)
                 {
-                    try { bookmarks.Add(record.Bookmark); } catch (Exception) { /* 部分记录取不到书签 */ }
+                    try { bookmarks.Add(record.Bookmark); } catch (Exception) { bookmarks.Add(null); /* 部分记录取不到书签 */ }
                 }
                 buffer.Add(ToSpine(record));
                 sequence++;
@@ -316,7 +316,7 @@ public sealed class WindowsEventSource : IEventSource, IDisposable
         progress?.Report(new EventIndexProgress(sequence, true, clock.ElapsedMilliseconds));
     }
 
-    private void Flush(List<EventSpineEntry> buffer, List<EventBookmark> bookmarks)
+    private void Flush(List<EventSpineEntry> buffer, List<EventBookmark?> bookmarks)
     {
         if (buffer.Count == 0 && bookmarks.Count == 0)
         {
@@ -487,13 +487,12 @@ public sealed class WindowsEventSource : IEventSource, IDisposable
         {
             return false;
         }
-        // Slot k exists only if every earlier bookmark was captured; a record that failed to give
-        // a bookmark shifts later slots, and then this jump lands off position.
-        if (anchor < _bookmarks.Count)
+        // An empty slot, where that record gave no bookmark, falls through to the offset seek.
+        if (anchor < _bookmarks.Count && _bookmarks[anchor] is { } bookmark)
         {
             try
             {
-                _reader.Seek(_bookmarks[anchor]);
+                _reader.Seek(bookmark);
                 _readerPosition = anchorPosition;
                 return true;
             }

@@ -51,8 +51,9 @@ public static class FilterPresetStore
         }
         catch (Exception)
         {
-            // A broken or unreadable file gives an empty list, so the saved set is lost on the
-            // next Save and not repaired.
+            // A broken or unreadable file gives an empty list; a copy of it is kept beside it, so
+            // the next Save does not destroy the saved set.
+            try { File.Copy(target, target + ".bad", overwrite: true); } catch (Exception) { }
             return new List<FilterPreset>();
         }
     }

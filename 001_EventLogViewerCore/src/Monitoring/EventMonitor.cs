@@ -58,9 +58,10 @@ public sealed class EventMonitor : IDisposable
         var watched = new List<string>(channels.Length);
         foreach (string channel in channels)
         {
+            EventLogWatcher? watcher = null;
             try
             {
-                var watcher = new EventLogWatcher(new EventLogQuery(channel, PathType.LogName, "*")
+                watcher = new EventLogWatcher(new EventLogQuery(channel, PathType.LogName, "*")
                 {
                     TolerateQueryErrors = true
                 });
@@ -71,6 +72,12 @@ public sealed class EventMonitor : IDisposable
             }
             catch (Exception ex)
             {
+                // A watcher that failed to enable is released here, as it never reaches the list.
+                if (watcher is not null)
+                {
+                    watcher.EventRecordWritten -= OnEventWritten;
+                    watcher.Dispose();
+                }
                 // Idle logs throw InvalidQueryException; Security without admin throws
                 // UnauthorizedAccess — say so instead of silently doing nothing.
                 var failure = EventLogFailure.Classify(ex);

@@ -105,8 +105,9 @@ public static class SavedAnswerStore
         }
         catch (Exception)
         {
-            // Any read or parse failure yields an empty book; a later Save would then overwrite
-            // the unreadable file.
+            // Any read or parse failure yields an empty book; a copy of the unreadable file is
+            // kept beside it, so a later Save does not destroy the answers it holds.
+            try { File.Copy(file, file + ".bad", overwrite: true); } catch (Exception) { }
             return new List<SavedAnswer>();
         }
     }

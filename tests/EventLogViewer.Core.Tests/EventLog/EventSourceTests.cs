@@ -61,6 +61,9 @@ public class EventSourceTests
         {
             saved = All(original);
             Assert.Equal(saved.Count, SnapshotWriter.Write(original, path, "setup", null, withXml: true));
+            // A cancelled save over it leaves the saved snapshot whole.
+            Assert.ThrowsAny<OperationCanceledException>(() =>
+                SnapshotWriter.Write(original, path, "again", null, withXml: true, cancel: new CancellationToken(true)));
         }
 
         var opened = Open(EventLogTarget.File(path));
@@ -163,6 +166,7 @@ public class EventSourceTests
             Assert.Equal([rows[1].RecordId, rows[3].RecordId, rows[5].RecordId], All(filtered).Select(r => r.RecordId));
             Assert.Equal([0, 1, 2], All(filtered).Select(r => r.Index));
             Assert.Equal(rows[5].RecordId, filtered.GetRow(2, withXml: false)!.RecordId);
+            Assert.Empty(filtered.GetWindow(10, 5, withDescriptions: false).Rows);
         }
 
         using (var live = new LiveEventSource(source))

@@ -57,6 +57,13 @@ public class StoresTests
 
         Assert.True(SavedAnswerStore.Remove(second.Id, path));
         Assert.Equal([first.Id], SavedAnswerStore.Load(path).Select(a => a.Id));
+
+        // One malformed entry empties the book, and saving a new answer keeps the old file aside.
+        string kept = File.ReadAllText(path).TrimEnd().TrimEnd(']') + ", 5]";
+        File.WriteAllText(path, kept);
+        SavedAnswerStore.Upsert(new SavedAnswer { Title = "New" }, path);
+        Assert.Equal(["New"], SavedAnswerStore.Load(path).Select(a => a.Title));
+        Assert.Equal(kept, File.ReadAllText(path + ".bad"));
     }
 
     [Fact]
@@ -80,6 +87,8 @@ public class StoresTests
 
         File.WriteAllText(path, "{ broken");
         Assert.Empty(FilterPresetStore.Load(path));
+        FilterPresetStore.Save([loaded], path);
+        Assert.Equal("{ broken", File.ReadAllText(path + ".bad"));
     }
 
     [Fact]
