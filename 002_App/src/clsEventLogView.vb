@@ -56,17 +56,20 @@ Public Class clsEventLogView
         Dim entryID As Long
         Dim sb As New StringBuilder
 
+        ' Clear keeps the columns, so they are added on the first read only.
         dt.Clear()
-        With dt.Columns
-            .Add(COL_DEF(eCD.登録順番), GetType(Integer))
-            .Add(COL_DEF(eCD.生成時刻), GetType(String))
-            .Add(COL_DEF(eCD.イベントID), GetType(Integer))
-            .Add(COL_DEF(eCD.年), GetType(Integer))
-            .Add(COL_DEF(eCD.月), GetType(Integer))
-            .Add(COL_DEF(eCD.日), GetType(Integer))
-            .Add(COL_DEF(eCD.時), GetType(String))
-            .Add(COL_DEF(eCD.丸め時), GetType(String))
-        End With
+        If dt.Columns.Count = 0 Then
+            With dt.Columns
+                .Add(COL_DEF(eCD.登録順番), GetType(Integer))
+                .Add(COL_DEF(eCD.生成時刻), GetType(String))
+                .Add(COL_DEF(eCD.イベントID), GetType(Integer))
+                .Add(COL_DEF(eCD.年), GetType(Integer))
+                .Add(COL_DEF(eCD.月), GetType(Integer))
+                .Add(COL_DEF(eCD.日), GetType(Integer))
+                .Add(COL_DEF(eCD.時), GetType(String))
+                .Add(COL_DEF(eCD.丸め時), GetType(String))
+            End With
+        End If
 
 
         ' "システム"のイベントログのオブジェクトを取得する
@@ -78,16 +81,17 @@ Public Class clsEventLogView
             entryID = entry.InstanceId And &H3FFFFFFF
             AddEntry2Table(entry, dt)
         Next entry
+        EventLog1.Dispose()
         ' The view is the table's DefaultView, so its RowFilter and the 丸め時 values act on the same
         ' rows as OriginalTable.
         Me.dv = dt.DefaultView
     End Sub
 
     Private Sub AddEntry2Table(ByVal entry As EventLogEntry, ByVal dTbl As DataTable)
-        Static rCounter As Integer
+        ' Counted from the rows already read, so a second read numbers from 1 again.
+        Dim rCounter As Integer = dTbl.Rows.Count + 1
 
         Dim dr As DataRow = dTbl.NewRow
-        rCounter += 1
 
         With dr
             .Item(COL_DEF(eCD.登録順番)) = rCounter

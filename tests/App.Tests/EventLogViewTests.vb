@@ -7,7 +7,7 @@ Public Class EventLogViewTests
         Return f
     End Function
 
-    ' V2: the displayed month's start and end rows, with 丸め時 rounded.
+    ' V2: the displayed month's start and end rows, with 丸め時 rounded; reading again reloads them.
     <Fact>
     Public Sub MonthShowsItsStartAndEndRowsRounded()
         Dim elv As clsEventLogView = TestLog.Read()
@@ -17,6 +17,11 @@ Public Class EventLogViewTests
 
         Assert.Equal("6005,6006,6005,6006,6006,6005", TestLog.Ids(elv))
         Assert.Equal("09:00", TestLog.Rounded(elv, "2026/11/02 08:53:10"))
+        elv.EventLogRead()
+        elv.SetFilterParams(2026, 11, "6005,6006", 15)
+        Assert.Equal(9, elv.OriginalTable.Rows.Count)
+        Assert.Equal(1, elv.OriginalTable.Rows(0)(clsEventLogView.COL_DEF(eCD.登録順番)))
+        Assert.Equal("6005,6006,6005,6006,6006,6005", TestLog.Ids(elv))
     End Sub
 
     ' V5: other start and end IDs.

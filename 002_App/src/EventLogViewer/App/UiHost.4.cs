@@ -507,8 +507,15 @@ namespace EventLogViewer.App
             // The icon is hidden before Dispose so it does not linger in the notification area
             // until the mouse passes over it.
             _tray.Visible = false;
+            var icon = _tray.Icon;
             _tray.Dispose();
             _tray = null;
+            // The icon extracted in EnsureTray is released with the tray; the shared system icon
+            // is not.
+            if (!ReferenceEquals(icon, System.Drawing.SystemIcons.Information))
+            {
+                icon?.Dispose();
+            }
         }
 
         private void ShowBalloon(MonitorTrip trip)
@@ -595,8 +602,10 @@ namespace EventLogViewer.App
 
                 var watcher = new EventLogWatcher(query);
                 watcher.EventRecordWritten += (_, e) => OnLiveEvent(session, e);
-                watcher.Enabled = true;
+                // Stored before it is enabled, so the catch's StopLive also releases a watcher
+                // that failed to enable.
                 session.LiveWatcher = watcher;
+                watcher.Enabled = true;
                 return true;
             }
             catch (Exception e)

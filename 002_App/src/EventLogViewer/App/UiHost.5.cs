@@ -204,8 +204,9 @@ public sealed partial class UiHost : System.IDisposable
     {
         // wasRunning tells the renderer whether anything was actually in flight.
         bool wasRunning = _deepScanCancel is { } c && !c.IsCancellationRequested;
-        // Cancelling does not null the source, so a second request reports wasRunning as false.
-        _deepScanCancel?.Cancel();
+        // Cancelling does not null the source, so a second request reports wasRunning as false
+        // and cancels nothing; a closed tab has cancelled and disposed its source already.
+        if (wasRunning) _deepScanCancel!.Cancel();
         return Task.FromResult(Ok(request, new { wasRunning }));
     }
 
@@ -349,7 +350,7 @@ public sealed partial class UiHost : System.IDisposable
                 route = opened.Route.ToString(),
                 debug = true,
                 deep = true,
-                chunkCount = recovered.Count,
+                chunkCount = recovered.ChunksFound,
                 sourceIsCorrupt = recovered.IsCorrupt,
                 signatures = recovered.Signatures,
                 chunksFound = recovered.ChunksFound,
