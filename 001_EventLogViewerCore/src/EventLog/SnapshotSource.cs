@@ -156,6 +156,9 @@ public sealed class SnapshotSource : IEventSource
         var rows = new List<EventRow>(take);
         for (var i = 0; i < take; i++)
         {
+            // A filtered view over this source renumbers the same row objects, so each row gets
+            // its own index back here.
+            _rows[offset + i].Index = offset + i;
             rows.Add(_rows[offset + i]);
         }
 

@@ -74,6 +74,9 @@ public class EventSourceTests
         Assert.Equal(saved.Select(r => (r.RecordId, r.EventId, r.Provider, r.Description)),
                      rows.Select(r => (r.RecordId, r.EventId, r.Provider, r.Description)));
         Assert.Contains("<Event", source.GetRow(0, withXml: true)!.Xml);
+        // A filtered view renumbers the rows it shares with the snapshot; the snapshot numbers them again.
+        All(new FilteredEventSource(source, [1], "x"));
+        Assert.Equal(Enumerable.Range(0, rows.Count), All(source).Select(r => r.Index));
     }
 
     [Fact]
