@@ -594,6 +594,8 @@ namespace EventLogViewer.App
                 var query = new EventLogQuery(spec.Targets[0].Name, PathType.LogName, spec.EffectiveXPath)
                 {
                     TolerateQueryErrors = true,
+                    // A remote tab watches its own machine's log, not this computer's.
+                    Session = _remote.For(session.Machine),
                 };
                 // The view is swapped to the live wrapper before the watcher is enabled, so events
                 // that arrive right away find session.Live set.
@@ -670,9 +672,10 @@ namespace EventLogViewer.App
                     return;
                 }
                 var row = EventRowFactory.Create(record, 0, live.Spec.Targets[0].Name, _descriptions, true, false);
-                // New records are checked against the session's text filter before they are
-                // appended, so the live feed matches what the view already shows.
-                if (!session.Filter.MatchesText(row))
+                // New records are checked against the session's filter before they are appended, by
+                // the same rule as the after-load pass, so the live feed matches what the view shows.
+                var filter = session.Filter;
+                if (!(filter.RequiresAfterLoadProviders ? filter.MatchesRow(row, DateTime.UtcNow) : filter.MatchesText(row)))
                 {
                     return;
                 }

@@ -366,11 +366,13 @@ public sealed partial class UiHost : System.IDisposable
             // A cancelled scan leaves an empty tab behind, so it is removed and disposed before
             // the response goes out.
             if (_tabs.Remove(session.Id, out var removed)) removed.Dispose();
+            if (_activeTab == session.Id) _activeTab = _tabs.Keys.OrderBy(x => x).LastOrDefault();
             return Ok(request, new { ok = true });
         }
         catch (Exception ex)
         {
             if (_tabs.Remove(session.Id, out var removed)) removed.Dispose();
+            if (_activeTab == session.Id) _activeTab = _tabs.Keys.OrderBy(x => x).LastOrDefault();
             bool denied = IsAccessDenied(ex);
             return Ok(request, new
             {
