@@ -79,7 +79,6 @@ public sealed class RecoveredEvtxSource : IEventSource
     /// <summary>Bytes read from the file or volume.</summary>
     public long BytesScanned => _carver.BytesScanned;
 
-
     /// <inheritdoc/>
     public string ResolveProvider(ushort index) => _providers.Get(index);
 

@@ -158,8 +158,9 @@ public sealed class SnapshotSource : IEventSource
         {
             // A filtered view over this source renumbers the same row objects, so each row gets
             // its own index back here.
-            _rows[offset + i].Index = offset + i;
-            rows.Add(_rows[offset + i]);
+            var row = _rows[offset + i];
+            row.Index = offset + i;
+            rows.Add(row);
         }
 
         return new()
