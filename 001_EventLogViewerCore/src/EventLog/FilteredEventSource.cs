@@ -39,15 +39,15 @@ public sealed class FilteredEventSource(IEventSource inner, IReadOnlyList<int> m
 
     private static EventSpineEntry[] MapSpine(IReadOnlyList<EventSpineEntry> spine, IReadOnlyList<int> map)
     {
-        var spine2 = new EventSpineEntry[map.Count];
+        var mapped = new EventSpineEntry[map.Count];
         for (int i = 0; i < map.Count; i++)
         {
             int src = map[i];
             // Map entries outside the inner spine leave a default entry rather than throwing.
             if (src >= 0 && src < spine.Count)
-                spine2[i] = spine[src];
+                mapped[i] = spine[src];
         }
-        return spine2;
+        return mapped;
     }
 
     /// <summary>Nothing to parse: reports completion once.</summary>
