@@ -409,10 +409,10 @@ public sealed class EventReference
     /// <summary>Resolves one raw event into an explanation, pairing each value with its meaning.</summary>
     public ExplainedEvent Explain(EventRow row)
     {
-        var (event_, match) = Lookup(row.Provider, row.EventId);
+        var (entry, match) = Lookup(row.Provider, row.EventId);
         var values = row.Properties;
 
-        if (event_ is null)
+        if (entry is null)
         {
             // With no confident match, every value is still listed by position. The match kind
             // tells the user why no names appear.
@@ -427,7 +427,7 @@ public sealed class EventReference
         var parameters = new List<ExplainedParam>();
         var described = new HashSet<int>();
 
-        foreach (var parameter in event_.Params)
+        foreach (var parameter in entry.Params)
         {
             // Indexes described here are marked so the fill-in loop below does not add them a
             // second time.
@@ -478,7 +478,7 @@ public sealed class EventReference
         // same index twice produces two rows here.
         parameters.Sort((a, b) => a.Index.CompareTo(b.Index));
 
-        return new ExplainedEvent(match, event_.Title, event_.Short, event_.Full, event_.SeverityHint,
-            parameters, event_.SeeAlso, event_.Tags, event_.Provider);
+        return new ExplainedEvent(match, entry.Title, entry.Short, entry.Full, entry.SeverityHint,
+            parameters, entry.SeeAlso, entry.Tags, entry.Provider);
     }
 }
