@@ -58,15 +58,15 @@ public static class ExportRowFormatter
         {
             return string.Empty;
         }
-        var builder = explained.Title;
+        var text = explained.Title;
         if (!string.IsNullOrEmpty(explained.Short))
         {
-            builder += ". " + explained.Short;
+            text += ". " + explained.Short;
         }
         // Only decoded parameters are listed; if there is no decoded title the raw value is shown
         // instead.
         var decoded = explained.Params.Where(static p => p.DecodedTitle is not null || p.DecodedText is not null).Select(static p => $"{p.Name}: {p.DecodedTitle ?? p.Value} - {p.DecodedText}").ToArray();
-        return decoded.Length == 0 ? builder : builder + "\n" + string.Join('\n', decoded);
+        return decoded.Length == 0 ? text : text + "\n" + string.Join('\n', decoded);
     }
 
     /// <summary>
