@@ -366,8 +366,8 @@ public sealed class WindowsEventSource : IEventSource, IDisposable
             // empty window with the current total.
             var total = _spine.Count;
             // 反向模拟且索引未建完时，列表末尾尚未确定，此时不返回行。
-            var window = !(_emulateReverse && !_indexComplete);
-            if (offset < total && limit > 0 && window)
+            var orderKnown = !(_emulateReverse && !_indexComplete);
+            if (offset < total && limit > 0 && orderKnown)
             {
                 var take = Math.Min(limit, total - offset);
                 // In emulated reverse, display offset 0 is the last forward record, so the window
