@@ -235,8 +235,7 @@ public sealed class WindowsEventSource : IEventSource, IDisposable
             TolerateQueryErrors = tolerate,
         };
         // Events are fetched from the service 256 at a time.
-        var reader = new EventLogReader(query) { BatchSize = 256 };
-        return reader;
+        return new EventLogReader(query) { BatchSize = 256 };
     }
 
     public Task IndexAsync(IProgress<EventIndexProgress>? progress, CancellationToken cancel)
