@@ -50,7 +50,7 @@ public sealed class EventMonitor : IDisposable
         MonitorRule[] active = rules.Where(r => r.Enabled && r.Channels.Length > 0).ToArray();
         // Rules are swapped in as a fresh array, and Check reads the field once, so callbacks see
         // either the old set or the new one, never a mix.
-        _rules = active.Select(r => (r, r.ToFilter())).ToList().ToArray();
+        _rules = active.Select(r => (r, r.ToFilter())).ToArray();
 
         // A rule can span multiple channels; one watcher per channel, fanning into the same
         // handler. Duplicate channels across rules collapse to one watcher.
