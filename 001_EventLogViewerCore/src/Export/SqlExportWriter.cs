@@ -106,7 +106,7 @@ public sealed class SqlExportWriter : IExportWriter
 
         pieces.Add(current.ToString());
 
-        return new List<string>(pieces.Select(p => p.Trim()).Where(p => p.Length > 0)).ToArray();
+        return pieces.Select(p => p.Trim()).Where(p => p.Length > 0).ToArray();
     }
 
     private static string Unquote(string part)
