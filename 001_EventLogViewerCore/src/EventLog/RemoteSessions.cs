@@ -80,8 +80,8 @@ public sealed class RemoteSessions : IDisposable
         {
             // Listing log names forces a round trip, so a bad host or bad credentials fail here
             // instead of on the first query.
-            var logs = session.GetLogNames().Count();
-            var info = new RemoteMachine(machine, auth, user, logs);
+            var channelCount = session.GetLogNames().Count();
+            var info = new RemoteMachine(machine, auth, user, channelCount);
 
             // The old session is dropped only after the new one has proved it works, so a failed
             // reconnect keeps the previous connection.
