@@ -78,8 +78,8 @@ public sealed class EventMonitor : IDisposable
                     watcher.EventRecordWritten -= OnEventWritten;
                     watcher.Dispose();
                 }
-                // Idle logs throw InvalidQueryException; Security without admin throws
-                // UnauthorizedAccess — say so instead of silently doing nothing.
+                // Idle logs throw EventLogException (an invalid query); Security without admin
+                // throws UnauthorizedAccessException — say so instead of silently doing nothing.
                 var failure = EventLogFailure.Classify(ex);
                 // A failed channel is reported and skipped; the other channels still start.
                 Failed?.Invoke(this, new MonitorFailure(
