@@ -10,7 +10,7 @@ namespace EventLogViewer.Core.Presets;
 
 // A named, saved event query: the human layer above raw XPath. Saving one captures the
 // complete view — which logs to ask, the filter (Basic or Advanced, kept as opaque JSON so the
-// engine stays GUI-agnostic exactly like SessionDocument), how the list is shaped (columns),
+// engine stays GUI-agnostic exactly like a WorkspaceTab's), how the list is shaped (columns),
 // and how recent the answer must be — so opening one reproduces the exact view, not just its data.
 public sealed class SavedAnswer
 {
@@ -38,11 +38,11 @@ public sealed class SavedAnswer
     [JsonPropertyName("range")]
     public string Range { get; set; } = "all";
 
-    // Basic/Advanced FilterDefinition verbatim; default (not kept) = no post-filter.
+    // The page's Basic/Advanced filter verbatim; default (not kept) = no post-filter.
     [JsonPropertyName("filter")]
     public JsonElement Filter { get; set; }
 
-    // Pinned RowCustomColumn list verbatim (same rationale as Filter), default = none.
+    // Pinned CustomColumn list verbatim (same rationale as Filter), default = none.
     [JsonPropertyName("customColumns")]
     public JsonElement CustomColumns { get; set; }
 
@@ -55,8 +55,8 @@ public sealed class SavedAnswer
         CustomColumns.ValueKind is not (JsonValueKind.Undefined or JsonValueKind.Null);
 }
 
-// The persistent answer book: one JSON file in AppData, owned from the UI thread like
-// BookmarkStore and SessionDocument. Loading and importing are best-effort and never throw up the stack.
+// The persistent answer book: one JSON file in AppData, owned from the UI thread.
+// Loading and importing are best-effort and never throw up the stack.
 public static class SavedAnswerStore
 {
     public const string FileName = "answers.json";
@@ -222,8 +222,8 @@ public static class SavedAnswerStore
         }
     }
 
-    // Cap segments (120 chars each), trim control/whitespace, cap depth — the same sanitizing
-    // shape RuleLibrary uses, with a depth cap added: folders are organizational paths.
+    // Cap segments (120 chars each), trim control/whitespace, cap depth: folders are
+    // organizational paths.
     public static string SanitizeFolder(string? folder)
     {
         if (string.IsNullOrWhiteSpace(folder))
