@@ -269,7 +269,7 @@ public sealed partial class UiHost
             session.View = source;
             // Live follow is restarted for the new view. If it fails to start, the request is
             // cleared so it is not tried again.
-            if (session.LiveRequested && !StartLive(session, out var liveError2))
+            if (session.LiveRequested && !StartLive(session, out _))
                 session.LiveRequested = false;
             return Ok(request, new { tab = session.Id, visible = session.View.Count,
                 total = source.Count, applied = false, live = session.Live is not null, elapsedMs = 0 });
@@ -296,7 +296,7 @@ public sealed partial class UiHost
         if (generation != session.Generation)
             return Ok(request, new { superseded = true });
         session.View = view;
-        if (session.LiveRequested && !StartLive(session, out var liveError))
+        if (session.LiveRequested && !StartLive(session, out _))
             session.LiveRequested = false;
         return Ok(request, new { tab = session.Id, visible = session.View.Count,
             total = view.InnerCount, applied = true, live = session.Live is not null,
