@@ -24,8 +24,8 @@ public sealed partial class UiHost
         var body = request.PayloadAs<OpenRequest>();
         if (body is null)
             return Ok(request, new { cancelled = true, message = Loc.T("app.noLogOpen") });
-        if (!TryBuildFilter(body.Filter, out var filter, out var error, out var error2))
-            return Ok(request, new { failed = true, canFix = true, error, error2 });
+        if (!TryBuildFilter(body.Filter, out var filter, out var error, out var badField))
+            return Ok(request, new { failed = true, canFix = true, error, error2 = badField });
 
         var targets = TargetsOf(body);
         if (targets.Length == 0)

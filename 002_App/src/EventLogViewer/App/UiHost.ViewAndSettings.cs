@@ -233,12 +233,12 @@ public sealed partial class UiHost
 
     private Task<IpcEnvelope> CheckFilter(IpcEnvelope request)
     {
-        var ok = TryBuildFilter(request.PayloadAs<FilterRequest>(), out var filter, out var error, out var error2);
+        var ok = TryBuildFilter(request.PayloadAs<FilterRequest>(), out var filter, out var error, out var badField);
         return Task.FromResult(Ok(request, new
         {
             ok,
             error,
-            error2,
+            error2 = badField,
             xpath = ok ? filter.ToXPath() : null,
             eventIds = ok && !filter.EventIds.IsAny ? filter.EventIds.Cardinality : (long?)null,
             matchesNothing = ok && filter.EventIds.MatchesNothing
@@ -251,8 +251,8 @@ public sealed partial class UiHost
         var session = Active;
         var source = session?.Base;
         if (session is null || source is null) return Ok(request, new { count = 0 });
-        if (!TryBuildFilter(body, out var filter, out var error, out var error2))
-            return Ok(request, new { failed = true, canFix = true, error, error2 });
+        if (!TryBuildFilter(body, out var filter, out var error, out var badField))
+            return Ok(request, new { failed = true, canFix = true, error, error2 = badField });
 
         session.Filter = filter;
         // The scan for the previous filter has to stop before this one starts. Otherwise two scans
