@@ -299,8 +299,7 @@ public sealed partial class UiHost : IDisposable
     {
         // The enumeration is synchronous inside the catalog, so it goes
         // off the UI thread.
-        var refresh = await Task.Run(() => ChannelCatalog.Enumerate()).ConfigureAwait(true);
-        _channels = refresh;
+        _channels = await Task.Run(() => ChannelCatalog.Enumerate()).ConfigureAwait(true);
 
         return Ok(request, new
         {
@@ -328,8 +327,7 @@ public sealed partial class UiHost : IDisposable
         var body = request.PayloadAs<TreeRequest>() ?? new TreeRequest(false, false, false);
         if (body.Rescan)
         {
-            var fresh = await Task.Run(() => ChannelCatalog.Enumerate()).ConfigureAwait(true);
-            _channels = fresh;
+            _channels = await Task.Run(() => ChannelCatalog.Enumerate()).ConfigureAwait(true);
         }
         // Without a rescan the tree is rebuilt from the channel list cached by the last
         // enumeration.
