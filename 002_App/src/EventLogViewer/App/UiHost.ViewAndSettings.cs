@@ -47,7 +47,7 @@ public sealed partial class UiHost
         // to 8 usable columns remain.
         list.AddRange(_settings.CustomColumns
             .Where(c => !string.IsNullOrWhiteSpace(c.Id) && !string.IsNullOrWhiteSpace(c.Template))
-            .Take(8)
+            .Take(CustomColumn.MaxColumns)
             .Select(c => new CustomColumn(c.Id, c.Title, c.Template, c.Width)));
         return list.ToArray();
     }
@@ -506,7 +506,7 @@ public sealed partial class UiHost
         if (body.ShowAnalyticLogs is { } analytic) _settings.ShowAnalyticLogs = analytic;
         if (body.Columns is { } columns) _settings.Columns = columns;
         if (body.CustomColumns is { } custom)
-            _settings.CustomColumns = custom.Take(8).ToArray();
+            _settings.CustomColumns = custom.Take(CustomColumn.MaxColumns).ToArray();
         if (body.ColorRules is { } rules) _settings.ColorRules = rules;
         // An empty string clears the time zone or language back to null, meaning the system
         // default; null in the request leaves the setting unchanged.
