@@ -42,14 +42,13 @@ public sealed partial class UiHost
     /// <summary>Свои колонки, кроме пустых.</summary>
     private CustomColumn[] CustomColumnsOf()
     {
-        var list = new List<CustomColumn>();
         // Entries with a blank id or template are dropped before the limit of 8 is applied, so up
         // to 8 usable columns remain.
-        list.AddRange(_settings.CustomColumns
+        return _settings.CustomColumns
             .Where(c => !string.IsNullOrWhiteSpace(c.Id) && !string.IsNullOrWhiteSpace(c.Template))
             .Take(CustomColumn.MaxColumns)
-            .Select(c => new CustomColumn(c.Id, c.Title, c.Template, c.Width)));
-        return list.ToArray();
+            .Select(c => new CustomColumn(c.Id, c.Title, c.Template, c.Width))
+            .ToArray();
     }
 
     private static Dictionary<string, string>[] ComputeCustom(
