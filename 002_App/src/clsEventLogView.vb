@@ -35,7 +35,7 @@ Public Class clsEventLogView
     ''' <summary>
     ''' Walks all rows of the underlying table, not only those passing the current filter.
     ''' </summary>
-    Private Sub RoundTimeCalcularte(ByVal view As DataView)
+    Private Sub RoundTimeCalculate(ByVal view As DataView)
         Dim dr As DataRow
         For Each dr In view.Table.Rows
             ' 生成時刻 is stored as a "yyyy/MM/dd HH:mm:ss" string, so it is parsed back to a Date
@@ -127,7 +127,7 @@ Public Class clsEventLogView
         End With
 
         ' Rounding is redone after every filter because ROUND_MINUTES may have just changed.
-        RoundTimeCalcularte(dv)
+        RoundTimeCalculate(dv)
     End Sub
 
     Public Structure stCopyFormats
@@ -240,12 +240,12 @@ Public Class clsEventLogView
             Minutes = Format(gDate, "mm")
 
             ' A result of 60 or more is carried: with a step of 21, 08:53 rounds to 09:03.
-            Dim retMinutse As Integer = RoundTime(Minutes, ROUND_MINUTES)
-            If retMinutse >= 60 Then
+            Dim retMinutes As Integer = RoundTime(Minutes, ROUND_MINUTES)
+            If retMinutes >= 60 Then
                 Hour += 1
-                Minutes = retMinutse - 60
+                Minutes = retMinutes - 60
             Else
-                Minutes = retMinutse
+                Minutes = retMinutes
             End If
 
             .AppendFormat("{0}:{1}", Hour.ToString.PadLeft(2, "0"), _
