@@ -259,6 +259,6 @@ Public Class clsEventLogView
     Private Function RoundTime(ByVal Time As Integer, ByVal TimeSpan As Integer) As Integer
         ' Rounds to the nearest multiple, half up. With 15 the offset is 7, so minute 7 gives 0
         ' and minute 8 gives 15.
-        Return CType(((Time + (TimeSpan \ 2)) \ TimeSpan) * TimeSpan, Integer)
+        Return ((Time + (TimeSpan \ 2)) \ TimeSpan) * TimeSpan
     End Function
 End Class
