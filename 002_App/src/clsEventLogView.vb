@@ -53,8 +53,6 @@ Public Class clsEventLogView
     Public Sub EventLogRead()
         Dim EventLog1 As EventLog
         Dim entry As EventLogEntry
-        Dim entryID As Long
-        Dim sb As New StringBuilder
 
         ' Clear keeps the columns, so they are added on the first read only.
         dt.Clear()
@@ -77,8 +75,6 @@ Public Class clsEventLogView
 
         ' 全てのエントリを取得する
         For Each entry In EventLog1.Entries
-            ' 下位30bitのみを取り出す（上位2bitを除去）
-            entryID = entry.InstanceId And &H3FFFFFFF
             AddEntry2Table(entry, dt)
         Next entry
         EventLog1.Dispose()
@@ -95,8 +91,8 @@ Public Class clsEventLogView
 
         With dr
             .Item(COL_DEF(eCD.登録順番)) = rCounter
-            ' Same 30-bit mask as the loop above, so the stored ID matches the plain event ID used
-            ' in filters.
+            ' Only the low 30 bits are kept (the top two are dropped), so the stored ID matches the
+            ' plain event ID used in filters.
             .Item(COL_DEF(eCD.イベントID)) = entry.InstanceId And &H3FFFFFFF
             .Item(COL_DEF(eCD.生成時刻)) = entry.TimeGenerated.ToString("yyyy/MM/dd HH:mm:ss")
             .Item(COL_DEF(eCD.年)) = entry.TimeGenerated.Year
