@@ -146,7 +146,7 @@ Public Class clsEventLogView
         Dim ht As New Hashtable,
             htEnd As New Hashtable
         Dim strLog, strBuf As String
-        Dim Prev_dateKey, Prev_ID_BS_KEY, Prev_ID_END_KEY As String
+        Dim strDate, strDayKey, strEnd As String
 
         Dim regex As New Regex("[0-9][0-9]:[0-9][0-9]")
         Dim HHmm_Splitter As String
@@ -203,12 +203,12 @@ Public Class clsEventLogView
             For dayCnt As Integer = 1 To Date.DaysInMonth(yyyy, MM)
                 ' Year, month and day are unpadded, the same way the keys above were built from
                 ' the integer columns.
-                Prev_dateKey = yyyy & "/" & MM & "/" & dayCnt
-                Prev_ID_BS_KEY = Prev_dateKey.Replace("/", "")
+                strDate = yyyy & "/" & MM & "/" & dayCnt
+                strDayKey = strDate.Replace("/", "")
                 ' With a splitter of ".", "08:45" becomes "08.45".
-                strLog = NVL(ht(Prev_ID_BS_KEY), "").Replace(":", HHmm_Splitter)
-                Prev_ID_END_KEY = NVL(htEnd(Prev_ID_BS_KEY), "").Replace(":", HHmm_Splitter)
-                .AppendFormat("{0}\t{1}\t{2}\n", Prev_dateKey, strLog, Prev_ID_END_KEY)
+                strLog = NVL(ht(strDayKey), "").Replace(":", HHmm_Splitter)
+                strEnd = NVL(htEnd(strDayKey), "").Replace(":", HHmm_Splitter)
+                .AppendFormat("{0}\t{1}\t{2}\n", strDate, strLog, strEnd)
             Next dayCnt
         End With
 
