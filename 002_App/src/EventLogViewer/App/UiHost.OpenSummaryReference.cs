@@ -234,7 +234,7 @@ public sealed partial class UiHost
             switch (by)
             {
                 case "level":
-                    Tally(groups, e.Level.ToString(), (int)e.Level, ExportRowFormatter.LevelName((byte)e.Level), i);
+                    Tally(groups, e.Level.ToString(), (int)e.Level, ExportRowFormatter.LevelName(e.Level), i);
                     break;
                 case "provider":
                     var provider = source.ResolveProvider(e.ProviderIndex) ?? string.Empty;
@@ -245,7 +245,7 @@ public sealed partial class UiHost
                     Tally(groups, channel, channel, channel, i);
                     break;
                 case "task":
-                    Tally(groups, e.Task.ToString(), (int)e.Task, e.Task.ToString(), i);
+                    Tally(groups, e.Task.ToString(), e.Task, e.Task.ToString(), i);
                     break;
                 case "day" or "hour":
                     // Grouped in UTC like the rows the page receives; the value is the bucket's
@@ -256,7 +256,7 @@ public sealed partial class UiHost
                     Tally(groups, ms.ToString(), ms, bucket.ToString(by == "day" ? "yyyy-MM-dd" : "yyyy-MM-dd HH:00"), i);
                     break;
                 default:
-                    Tally(groups, e.EventId.ToString(), (int)e.EventId, e.EventId.ToString(), i);
+                    Tally(groups, e.EventId.ToString(), e.EventId, e.EventId.ToString(), i);
                     break;
             }
             i++;
