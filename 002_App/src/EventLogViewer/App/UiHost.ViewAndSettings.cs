@@ -428,14 +428,7 @@ public sealed partial class UiHost
                 System.StringComparison.OrdinalIgnoreCase)).Select(t => t.Key).ToArray();
             foreach (var key in stale)
             {
-                if (_tabs.Remove(key, out var session))
-                {
-                    StopLive(session);
-                    session.Dispose();
-                }
-                // If the active tab was removed, the tab with the highest key becomes active, or
-                // the default key when none remain.
-                if (_activeTab == key) _activeTab = _tabs.Keys.OrderBy(i => i).LastOrDefault();
+                CloseTab(key);
             }
         }
         return Task.FromResult(Ok(request, new

@@ -365,14 +365,12 @@ public sealed partial class UiHost : System.IDisposable
         {
             // A cancelled scan leaves an empty tab behind, so it is removed and disposed before
             // the response goes out.
-            if (_tabs.Remove(session.Id, out var removed)) removed.Dispose();
-            if (_activeTab == session.Id) _activeTab = _tabs.Keys.OrderBy(x => x).LastOrDefault();
+            CloseTab(session.Id);
             return Ok(request, new { ok = true });
         }
         catch (Exception ex)
         {
-            if (_tabs.Remove(session.Id, out var removed)) removed.Dispose();
-            if (_activeTab == session.Id) _activeTab = _tabs.Keys.OrderBy(x => x).LastOrDefault();
+            CloseTab(session.Id);
             bool denied = IsAccessDenied(ex);
             return Ok(request, new
             {
@@ -557,8 +555,20 @@ public sealed partial class UiHost : System.IDisposable
 
     private static void CloseSession(LogSession session)
     {
+        // Live tracking is stopped before the session is disposed so no live update touches a
+        // disposed source.
         StopLive(session);
         session.Dispose();
+    }
+
+    /// <summary>
+    /// Removes a tab and closes its session. If it was the active tab, the tab with the highest
+    /// id becomes active, or the default id when none remain.
+    /// </summary>
+    private void CloseTab(int id)
+    {
+        if (_tabs.Remove(id, out var session)) CloseSession(session);
+        if (_activeTab == id) _activeTab = _tabs.Keys.OrderBy(x => x).LastOrDefault();
     }
 
     // --- Dispose ---

@@ -468,15 +468,7 @@ public sealed partial class UiHost : IDisposable
     {
         // Without a payload the active tab is closed.
         var id = request.PayloadAs<TabRequest>()?.Id ?? _activeTab;
-        if (_tabs.Remove(id, out var closed))
-        {
-            // Live tracking is stopped before the session is disposed so no live update touches a
-            // disposed source.
-            StopLive(closed);
-            closed.Dispose();
-        }
-        if (_activeTab == id)
-            _activeTab = _tabs.Keys.OrderBy(x => x).LastOrDefault();
+        CloseTab(id);
         return Task.FromResult(Ok(request, TabState()));
     }
 
